@@ -325,7 +325,7 @@ Partial Public Class frmRegistry
     ''' <summary>
     ''' Loads children on demand, selects the expanding node and shows its values.
     ''' </summary>
-    Private Sub tvwReg_BeforeExpand(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs)
+    Private Sub tvwReg_BeforeExpand(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvwReg.BeforeExpand
         'Node that is about to be expand
         Dim ExpandingNode As TreeNode
         'Number of subnode that ExpandingNode has
@@ -378,7 +378,7 @@ Partial Public Class frmRegistry
 
     End Sub
 
-    Private Sub mnuFileExit_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuFileExit_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuFileExit.Click
         Me.Close()
     End Sub
 
@@ -397,21 +397,21 @@ Partial Public Class frmRegistry
 
         ' A single editor instance is reused. Its fields are set before LoadData, and Show does
         ' not block.
-        If frmRegEdit Is Nothing Then
-            frmRegEdit = New frmRegEdit
+        If modMain.frmRegEdit Is Nothing Then
+            modMain.frmRegEdit = New frmRegEdit
         End If
 
-        frmRegEdit.ValueName = CStr(lvwReg.FocusedItem.Text)
-        frmRegEdit.ValueData = CStr(lvwReg.FocusedItem.SubItems(1).Text)
+        modMain.frmRegEdit.ValueName = CStr(lvwReg.FocusedItem.Text)
+        modMain.frmRegEdit.ValueData = CStr(lvwReg.FocusedItem.SubItems(1).Text)
         ' GetRegType parses the type column text back into a kind, so the text written in
         ' LoadKeyDetails must stay the enum name (for example "DWord" or "MultiString").
-        frmRegEdit.ValueType = GetRegType(CStr(lvwReg.FocusedItem.SubItems(2).Text))
-        frmRegEdit.KeyName = tvwReg.SelectedNode.Text
-        frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
+        modMain.frmRegEdit.ValueType = GetRegType(CStr(lvwReg.FocusedItem.SubItems(2).Text))
+        modMain.frmRegEdit.KeyName = tvwReg.SelectedNode.Text
+        modMain.frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
 
-        frmRegEdit.LoadData()
+        modMain.frmRegEdit.LoadData()
 
-        frmRegEdit.Show()
+        modMain.frmRegEdit.Show()
 
     End Sub
 
@@ -441,7 +441,7 @@ Partial Public Class frmRegistry
     ''' <summary>
     ''' The demo check runs first, so a demo build never adds a key.
     ''' </summary>
-    Private Sub mnuEditKey_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuEditKey_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuEditKey.Click
         ' Do nothing if this is the demo version
         If PopupDemoMessage(False) Then Exit Sub
 
@@ -678,13 +678,13 @@ Partial Public Class frmRegistry
 
     End Sub
 
-    Private Sub mnuConCopy_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuConCopy_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConCopy.Click
 
         CopyKeyName()
 
     End Sub
 
-    Private Sub mnuConRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuConRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConRefresh.Click
         RefreshTree()
     End Sub
 
@@ -721,7 +721,7 @@ Partial Public Class frmRegistry
     ''' <summary>
     ''' The demo check runs first, so a demo build never exports.
     ''' </summary>
-    Private Sub mnuConExport_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuConExport_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConExport.Click
         ' Do nothing if this is the demo version
         If PopupDemoMessage(False) Then Exit Sub
 
@@ -733,7 +733,7 @@ Partial Public Class frmRegistry
     ''' Opens the editor for a new string value with a blank name and data. This is blocked in the
     ''' demo version and on the top node.
     ''' </summary>
-    Private Sub mnuEditString_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuEditString_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuEditString.Click
         ' Do nothing if this is the demo version
         If PopupDemoMessage(False) Then Exit Sub
 
@@ -750,19 +750,19 @@ Partial Public Class frmRegistry
             Exit Sub
         End If
 
-        If frmRegEdit Is Nothing Then
-            frmRegEdit = New frmRegEdit
+        If modMain.frmRegEdit Is Nothing Then
+            modMain.frmRegEdit = New frmRegEdit
         End If
 
-        frmRegEdit.KeyName = tvwReg.SelectedNode.Text
-        frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
-        frmRegEdit.ValueName = ""
-        frmRegEdit.ValueData = ""
-        frmRegEdit.ValueType = RegistryValueKind.String
+        modMain.frmRegEdit.KeyName = tvwReg.SelectedNode.Text
+        modMain.frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
+        modMain.frmRegEdit.ValueName = ""
+        modMain.frmRegEdit.ValueData = ""
+        modMain.frmRegEdit.ValueType = RegistryValueKind.String
 
-        frmRegEdit.LoadData()
+        modMain.frmRegEdit.LoadData()
 
-        frmRegEdit.Show()
+        modMain.frmRegEdit.Show()
 
 
     End Sub
@@ -771,7 +771,7 @@ Partial Public Class frmRegistry
     ''' Opens the editor for a new binary value with a blank name and data. This is blocked in the
     ''' demo version and on the top node.
     ''' </summary>
-    Private Sub mnuEditBinary_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuEditBinary_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuEditBinary.Click
         ' Do nothing if this is the demo version
         If PopupDemoMessage(False) Then Exit Sub
 
@@ -788,19 +788,19 @@ Partial Public Class frmRegistry
             Exit Sub
         End If
 
-        If frmRegEdit Is Nothing Then
-            frmRegEdit = New frmRegEdit
+        If modMain.frmRegEdit Is Nothing Then
+            modMain.frmRegEdit = New frmRegEdit
         End If
 
-        frmRegEdit.KeyName = tvwReg.SelectedNode.Text
-        frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
-        frmRegEdit.ValueName = ""
-        frmRegEdit.ValueData = ""
-        frmRegEdit.ValueType = RegistryValueKind.Binary
+        modMain.frmRegEdit.KeyName = tvwReg.SelectedNode.Text
+        modMain.frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
+        modMain.frmRegEdit.ValueName = ""
+        modMain.frmRegEdit.ValueData = ""
+        modMain.frmRegEdit.ValueType = RegistryValueKind.Binary
 
-        frmRegEdit.LoadData()
+        modMain.frmRegEdit.LoadData()
 
-        frmRegEdit.Show()
+        modMain.frmRegEdit.Show()
 
     End Sub
 
@@ -808,7 +808,7 @@ Partial Public Class frmRegistry
     ''' Opens the editor for a new DWord value with a blank name and data. This is blocked in the
     ''' demo version and on the top node.
     ''' </summary>
-    Private Sub mnuEditDWord_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuEditDWord_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuEditDWord.Click
         ' Do nothing if this is the demo version
         If PopupDemoMessage(False) Then Exit Sub
 
@@ -826,19 +826,19 @@ Partial Public Class frmRegistry
             Exit Sub
         End If
 
-        If frmRegEdit Is Nothing Then
-            frmRegEdit = New frmRegEdit
+        If modMain.frmRegEdit Is Nothing Then
+            modMain.frmRegEdit = New frmRegEdit
         End If
 
-        frmRegEdit.KeyName = tvwReg.SelectedNode.Text
-        frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
-        frmRegEdit.ValueName = ""
-        frmRegEdit.ValueData = ""
-        frmRegEdit.ValueType = RegistryValueKind.DWord
+        modMain.frmRegEdit.KeyName = tvwReg.SelectedNode.Text
+        modMain.frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
+        modMain.frmRegEdit.ValueName = ""
+        modMain.frmRegEdit.ValueData = ""
+        modMain.frmRegEdit.ValueType = RegistryValueKind.DWord
 
-        frmRegEdit.LoadData()
+        modMain.frmRegEdit.LoadData()
 
-        frmRegEdit.Show()
+        modMain.frmRegEdit.Show()
 
     End Sub
 

@@ -24,7 +24,7 @@ Partial Public Class frmRegistry
     ''' Opens the shared editor to add a new multi-string value under the selected key. The demo
     ''' check runs first, and hive nodes at the top level are rejected.
     ''' </summary>
-    Private Sub mnuEditMultiString_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuEditMultiString_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuEditMultiString.Click
         If PopupDemoMessage(False) Then Exit Sub
         If tvwReg Is Nothing Then Exit Sub
         If tvwReg.SelectedNode Is Nothing Then Exit Sub
@@ -46,7 +46,7 @@ Partial Public Class frmRegistry
         modMain.frmRegEdit.Show()
     End Sub
 
-    Private Sub mnuEditExpString_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuEditExpString_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuEditExpString.Click
         If PopupDemoMessage(False) Then Exit Sub
         If tvwReg Is Nothing Then Exit Sub
         If tvwReg.SelectedNode Is Nothing Then Exit Sub
@@ -68,7 +68,7 @@ Partial Public Class frmRegistry
         Call LoadKeyDetails()
     End Sub
 
-    Private Sub mnuToolExport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuToolExport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuToolExport.Click
         If PopupDemoMessage(False) Then Exit Sub
         Call ExportRegistry()
     End Sub
@@ -401,7 +401,7 @@ Partial Public Class frmRegistry
         oNewReg = Nothing
     End Function
 
-    Private Sub mnuToolAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuToolAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuToolAbout.Click
         ' Created once and reused for later openings.
         If modMain.frmAbout Is Nothing Then modMain.frmAbout = New frmAbout
         modMain.frmAbout.Show()
@@ -457,7 +457,7 @@ Partial Public Class frmRegistry
         Cursor.Current = Cursors.Default
     End Sub
 
-    Private Sub mnuToolBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuToolBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuToolBackup.Click
         If PopupDemoMessage(False) Then Exit Sub
         BackupAll()
     End Sub

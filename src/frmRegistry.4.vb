@@ -257,7 +257,7 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub mnuToolImport_Click(ByVal sender As Object, _
-                                    ByVal e As System.EventArgs)
+                                    ByVal e As System.EventArgs) Handles mnuToolImport.Click
         ' When PopupDemoMessage(False) returns True, the import is not started.
         If PopupDemoMessage(False) = True Then Exit Sub
 
@@ -268,7 +268,7 @@ Partial Public Class frmRegistry
     'POPUP CONTROL
     '============================================================================================
     Private Sub mnuConDelete_Click(ByVal sender As Object, _
-                                   ByVal e As System.EventArgs)
+                                   ByVal e As System.EventArgs) Handles mnuConDelete.Click
         ' The same PopupDemoMessage(False) check gates the delete.
         If PopupDemoMessage(False) = True Then Exit Sub
 
@@ -276,7 +276,7 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub mnuConRename_Click(ByVal sender As Object, _
-                                   ByVal e As System.EventArgs)
+                                   ByVal e As System.EventArgs) Handles mnuConRename.Click
         RenameKey()
     End Sub
 
@@ -320,7 +320,7 @@ Partial Public Class frmRegistry
     'VIEW MENU
     '============================================================================================
     Private Sub mnuViewStatus_Click(ByVal sender As Object, _
-                                    ByVal e As System.EventArgs)
+                                    ByVal e As System.EventArgs) Handles mnuViewStatus.Click
         mnuViewStatus.Checked = Not mnuViewStatus.Checked
         If mnuViewStatus.Checked = True Then
             StatBar.Visible = True
@@ -330,7 +330,7 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub mnuViewBoth_Click(ByVal sender As Object, _
-                                  ByVal e As System.EventArgs)
+                                  ByVal e As System.EventArgs) Handles mnuViewBoth.Click
         mnuViewBoth.Checked = Not mnuViewBoth.Checked
         If mnuViewBoth.Checked = True Then
             mnuViewKeys.Checked = False
@@ -352,7 +352,7 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub mnuViewValues_Click(ByVal sender As Object, _
-                                    ByVal e As System.EventArgs)
+                                    ByVal e As System.EventArgs) Handles mnuViewValues.Click
         mnuViewValues.Checked = Not mnuViewValues.Checked
         If mnuViewValues.Checked = True Then
             mnuViewKeys.Checked = False
@@ -367,7 +367,7 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub mnuViewKeys_Click(ByVal sender As Object, _
-                                  ByVal e As System.EventArgs)
+                                  ByVal e As System.EventArgs) Handles mnuViewKeys.Click
         mnuViewKeys.Checked = Not mnuViewKeys.Checked
         If mnuViewKeys.Checked = True Then
             mnuViewValues.Checked = False
@@ -384,7 +384,7 @@ Partial Public Class frmRegistry
     'SEARCH MENU
     '============================================================================================
     Private Sub mnuSearchNew_Click(ByVal sender As Object, _
-                                   ByVal e As System.EventArgs)
+                                   ByVal e As System.EventArgs) Handles mnuSearchNew.Click
         If PopupDemoMessage(False) = True Then Exit Sub
         ' One shared frmFind is created on first use and reused by later searches.
         If modMain.frmFind Is Nothing Then
@@ -393,7 +393,7 @@ Partial Public Class frmRegistry
         modMain.frmFind.Show()
     End Sub
     Private Sub mnuSearchNext_Click(ByVal sender As Object, _
-                                    ByVal e As System.EventArgs)
+                                    ByVal e As System.EventArgs) Handles mnuSearchNext.Click
 
         Cursor.Current = Cursors.WaitCursor
         ' isFind is True only for the duration of this FindNext call.

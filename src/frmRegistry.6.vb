@@ -225,11 +225,11 @@ Partial Public Class frmRegistry
         Cursor.Current = System.Windows.Forms.Cursors.Default
     End Sub
 
-    Private Sub mnuItmModify_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuItmModify_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuItmModify.Click
         EditDetails()
     End Sub
 
-    Private Sub mnuItmDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuItmDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuItmDelete.Click
         ' WHEN POPUPDEMOMESSAGE RETURNS TRUE THE DELETE IS SKIPPED.
         If PopupDemoMessage(False) Then
             Exit Sub
@@ -326,7 +326,7 @@ Partial Public Class frmRegistry
 
     End Sub
 
-    Private Sub mnuItmCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuItmCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuItmCopy.Click
         If PopupDemoMessage(False) Then
             Exit Sub
         End If
@@ -338,7 +338,7 @@ Partial Public Class frmRegistry
         Cursor.Current = System.Windows.Forms.Cursors.Default
     End Sub
 
-    Private Sub mnuItmPaste_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuItmPaste_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuItmPaste.Click
         If PopupDemoMessage(False) Then
             Exit Sub
         End If
@@ -398,7 +398,7 @@ Partial Public Class frmRegistry
         End Try
     End Sub
 
-    Private Sub mnuItmCut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mnuItmCut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuItmCut.Click
         If lvwReg.Items.Count = 0 Then Exit Sub
         If lvwReg.FocusedItem Is Nothing Then Exit Sub
         CopyDetail()
@@ -593,10 +593,10 @@ Partial Public Class frmRegistry
 
         ' LOAD FRMEDIT IS MODAL SO WE DROP DOWN THE SCREEN
 
-        frmEdit.Top = CInt((Me.Height / 2) - frmEdit.Height)
+        modMain.frmEdit.Top = CInt((Me.Height / 2) - modMain.frmEdit.Height)
         ' SHOWDIALOG BLOCKS UNTIL FRMEDIT CLOSES. REGMODIFY.VALUE IS READ AFTERWARDS AS THE NEW
         ' NAME.
-        frmEdit.ShowDialog()
+        modMain.frmEdit.ShowDialog()
 
         ' WHEN WRITING VALUE WE DELETE THE VALUE WITH THE OLD NAME
         Reg = New Registry

@@ -193,7 +193,7 @@ Partial Public Class frmRegistry
         End With
     End Sub
 
-    Private Sub mnuItmRename_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuItmRename_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuItmRename.Click
         ' A True result from PopupDemoMessage blocks the action. The same check guards favourites,
         ' copy and paste.
         If PopupDemoMessage(False) Then
@@ -202,7 +202,7 @@ Partial Public Class frmRegistry
         RenameDataName()
     End Sub
 
-    Private Sub mnuFavShow_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuFavShow_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuFavShow.Click
         ManageFavourites()
     End Sub
 
@@ -226,7 +226,7 @@ Partial Public Class frmRegistry
         modMain.frmFav.Show()
     End Sub
 
-    Private Sub mnuFavAdd_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuFavAdd_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuFavAdd.Click
         AddFavourite()
     End Sub
 
@@ -247,7 +247,7 @@ Partial Public Class frmRegistry
 
 #Region "Copy Tree"
 
-    Private Sub mnunConCopyTree_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnunConCopyTree_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnunConCopyTree.Click
         If PopupDemoMessage(False) Then
             Exit Sub
         End If
@@ -413,7 +413,7 @@ Partial Public Class frmRegistry
 
 #End Region
 
-    Private Sub mnuConPaste_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuConPaste_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConPaste.Click
         If PopupDemoMessage(False) Then
             Exit Sub
         End If
@@ -715,22 +715,22 @@ Partial Public Class frmRegistry
         End If
     End Sub
 
-    Private Sub mnuConFav_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuConFav_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConFav.Click
         AddFavourite()
     End Sub
 
-    Private Sub mnuToolRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuToolRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuToolRefresh.Click
         RefreshTree()
     End Sub
 
     Private Sub lvwReg_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
     End Sub
 
-    Private Sub mnuItmRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuItmRefresh_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuItmRefresh.Click
         RefreshNode()
     End Sub
 
-    Private Sub mnuReg_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub mnuReg_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuReg.Click
         ' The licence form is created once and reused, and LoadLicenseInfo refreshes it before
         ' each showing.
         If modMain.frmLicense Is Nothing Then

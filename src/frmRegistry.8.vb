@@ -197,7 +197,7 @@ Partial Public Class frmRegistry
 
     End Sub
 
-    Private Sub frmRegistry_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub frmRegistry_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If MsgBox("Quit application?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation) = MsgBoxResult.Yes Then
             CloseForms()
             e.Cancel = False
@@ -208,11 +208,11 @@ Partial Public Class frmRegistry
         End If
     End Sub
 
-    Private Sub mnuFav_Popup(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mnuFav_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuFav.Popup
         LoadFav()
     End Sub
 
-    Private Sub tmrCheck_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub tmrCheck_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrCheck.Tick
         'check lapse for demo version only
         'trial copy timeout if 12 hours
         If IsDemo = False Then tmrCheck.Enabled = False
@@ -231,7 +231,7 @@ Partial Public Class frmRegistry
         OpenNETCF.Diagnostics.Process.Start("peghelp.exe", "RegEdit.htm#Main")
     End Sub
 
-    Private Sub mnuConCutTree_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mnuConCutTree_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuConCutTree.Click
         ' A True result from PopupDemoMessage stops the cut.
         If PopupDemoMessage(False) Then Exit Sub
         CutTree()

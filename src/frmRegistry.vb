@@ -7,6 +7,74 @@ Partial Public Class frmRegistry
 	Inherits System.Windows.Forms.Form
 
 #Region " Windows Form Designer generated code "
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
+
+    ' Captions of the hive nodes in LoadAllRegistry.
+    Private Const HKEY_CLASSES_ROOT As String = "HKEY_CLASSES_ROOT"
+    Private Const HKEY_CURRENT_USER As String = "HKEY_CURRENT_USER"
+    Private Const HKEY_LOCAL_MACHINE As String = "HKEY_LOCAL_MACHINE"
+
+    Friend WithEvents mnuMain As System.Windows.Forms.MainMenu
+    Friend WithEvents popupMnuDetails As System.Windows.Forms.ContextMenu
+    Friend WithEvents img As System.Windows.Forms.ImageList
+    Friend WithEvents mnuTool As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolImport As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolExport As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolBackup As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolAbout As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuReg As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuToolRefresh As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFileExit As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditKey As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditString As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditBinary As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditDWord As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditMultiString As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEditExpString As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuView As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSearch As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSearchNew As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSearchNext As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFavAdd As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFavShow As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConDelete As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConRename As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConExport As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConCopy As System.Windows.Forms.MenuItem
+    Friend WithEvents mnunConCopyTree As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConCutTree As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConFav As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConRefresh As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmModify As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmDelete As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmRename As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmCopy As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmCut As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuItmRefresh As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem5 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem6 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem7 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem8 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem9 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem10 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem11 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem12 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem13 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem14 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem15 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem16 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem17 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem20 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem21 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem22 As System.Windows.Forms.MenuItem
+
     Private Sub InitializeComponent()
         Me.mnuMain = New System.Windows.Forms.MainMenu()
         Me.mnuTool = New System.Windows.Forms.MenuItem()
@@ -444,6 +512,7 @@ Partial Public Class frmRegistry
         '
         'frmRegistry
         '
+        Me.ClientSize = New System.Drawing.Size(240, 269)
         Me.Controls.Add(Me.StatBar)
         Me.Controls.Add(Me.lblWait)
         Me.Controls.Add(Me.tvwTmp)
@@ -575,7 +644,7 @@ Partial Public Class frmRegistry
         img.Images.Add(help)
 
     End Sub
-    Private Sub frmRegistry_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub frmRegistry_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         PopupDemoMessage(True)
         tmrCheck.Interval = 60000
         tmrCheck.Enabled = True
@@ -728,7 +797,7 @@ Partial Public Class frmRegistry
         lvw = Nothing
     End Sub
 
-    Private Sub tvwReg_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
+    Private Sub tvwReg_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwReg.AfterSelect
         Dim SelNode As TreeNode
         SelNode = e.Node
         Dim iCount As Integer
@@ -737,7 +806,7 @@ Partial Public Class frmRegistry
         ' A first child tagged "DUMMY_" means this key's subkeys have not been read yet.
         iCount = SelNode.GetNodeCount(False)
         If iCount > 0 Then
-            If InStr(SelNode.Nodes(0).Tag, "DUMMY_", 1) > 0 Then
+            If InStr(CStr(SelNode.Nodes(0).Tag), "DUMMY_", CompareMethod.Text) > 0 Then
                 SelNode.Nodes.Clear()
                 AddNodes(SelNode)
             End If
@@ -776,7 +845,7 @@ Partial Public Class frmRegistry
         LoadKeyDetails()
     End Sub
 
-    Private Sub ClearFindDetails()
+    Public Sub ClearFindDetails()
         ' Clears the record of the previous search hit.
         RegFind.LastHitName = ""
         RegFind.LastHit = ""

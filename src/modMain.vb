@@ -319,7 +319,7 @@ Module modMain
     End Function
 
     Public Function AppLocation() As String
-        AppLocation = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.ToString())
+        AppLocation = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
     End Function
 
     Public Function GetSubKey(ByVal Tag As String) As String
