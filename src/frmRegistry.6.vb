@@ -239,6 +239,7 @@ Partial Public Class frmRegistry
         If MsgBox("Delete selected value?", MsgBoxStyle.YesNo + MsgBoxStyle.Exclamation) = MsgBoxResult.No Then Exit Sub
         ' THE KEY PATH IS REGFIND.FOUNDTAG, IN THE "\HKEY\SUBKEY" FORM BUILT BY PAUSEFIND.
         DeleteDetail(RegFind.FoundTag, lvwReg.FocusedItem.Text)
+        RefreshNode()
     End Sub
 
     ''' <summary>

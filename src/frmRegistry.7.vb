@@ -679,7 +679,7 @@ Partial Public Class frmRegistry
                                 MultiString = SimpleByteArrayToMS(BinData)
                                 newRegKey.SetValue(RegData(0), MultiString, OpenNETCF.Win32.RegistryValueKind.MultiString)
                             Case "EXPANDSTRING"
-                                newRegKey.SetValue(RegData(0), RegData(1))
+                                newRegKey.SetValue(RegData(0), RegData(1), OpenNETCF.Win32.RegistryValueKind.ExpandString)
                             Case "UNKNOWN"
                                 newRegKey.SetValue(RegData(0), RegData(1))
                         End Select

@@ -147,9 +147,11 @@ Namespace Win32
             End Try
         End Sub
 
-        ' A key may be closed more than once; the hive itself stays open.
+        ' Mono's Close of one handle leaves every other handle to the same key unusable ("marked
+        ' for deletion"); the device's did not, so closing here only writes the key out. A key may
+        ' be closed more than once.
         Public Sub Close()
-            If key IsNot hive AndAlso key IsNot Nothing Then key.Close()
+            key.Flush()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
