@@ -144,9 +144,10 @@ Partial Public Class frmRegistry
                                 sSubKey = "Default"
                                 sRegValue = "STRING"
 
-                                sBuff = Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 3)
+                                ' The two characters after the "@" must be ="; they open a string.
+                                sBuff = Mid(sInputBuffer, 2, 2)
 
-                                If StrComp(sBuff, """=""", CompareMethod.Text) = 0 Then
+                                If StrComp(sBuff, "=""", CompareMethod.Text) = 0 Then
                                     ' For @="abc" (7 characters), lngKeyPos is 2, so Mid(s, 4, 3)
                                     ' gives "abc" without the closing quote.
                                     lngKeyPos = InStr(1, sInputBuffer, "=""", CompareMethod.Text)
@@ -205,16 +206,11 @@ Partial Public Class frmRegistry
                                         ElseIf StrComp(sBuff, """=hex(2):", CompareMethod.Text) = 0 Then
                                             lngKeyPos = InStr(2, sInputBuffer, """=hex(2):", CompareMethod.Text)
                                             sInputBuffer = Mid(sInputBuffer, lngKeyPos + 9, sInputBuffer.Length - lngKeyPos - 8)
+                                            ' The bytes are the UTF-16 text that StringToByteArray wrote;
+                                            ' the closing quote is the last token, which is dropped.
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
-                                            sInputBuffer = ByteArrayToString(bytBinaryValue)
-                                            arrValueNames = Split(sInputBuffer, " ", -1)
-
-                                            For lngRecCount = 0 To arrValueNames.GetUpperBound(0)
-                                                sInputBuffer = sInputBuffer + (Convert.ToChar(arrValueNames(lngRecCount)))
-                                            Next
-
-                                            arrValueNames = Split(sInputBuffer, vbCr & vbLf, -1)
-                                            objToSave.SetValue(sSubKey, arrValueNames, RegistryValueKind.ExpandString)
+                                            sInputBuffer = System.Text.Encoding.Unicode.GetString(bytBinaryValue)
+                                            objToSave.SetValue(sSubKey, sInputBuffer, RegistryValueKind.ExpandString)
 
                                         ElseIf StrComp(Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 4), """=U:", CompareMethod.Text) = 0 Then
                                             'String
