@@ -611,6 +611,8 @@ Partial Public Class frmRegistry
 
         Dim r As New Registry
 
+        ' On a hive node the subkey is the hive's marker, such as "\HKCU": open the hive itself.
+        If StrComp(RegFind.HKey, Mid(RegFind.SubKey, 2), CompareMethod.Text) = 0 Then RegFind.SubKey = ""
         Select Case RegFind.HKey
             Case "HKCR"
                 hivekey = Registry.ClassesRoot.OpenSubKey((RegFind.SubKey))

@@ -365,9 +365,9 @@ Partial Public Class frmRegistry
             RegArray = oRegKey.GetValueNames
 
             For ipos = 0 To RegArray.GetUpperBound(0)
-                ' Values are copied by name, so a value that already exists under the target
-                ' is overwritten.
-                oRegKeyNew.SetValue(RegArray(ipos), oRegKey.GetValue(RegArray(ipos)))
+                ' Values are copied by name with their kind, so a value that already exists under
+                ' the target is overwritten.
+                oRegKeyNew.SetValue(RegArray(ipos), oRegKey.GetValue(RegArray(ipos)), oRegKey.GetValueKind(RegArray(ipos)))
             Next
 
             RegArray = oRegKey.GetSubKeyNames

@@ -8,8 +8,8 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' Starts the program as modMain.main does, on one UI thread, in the registry that HOME and
 ''' MONO_REGISTRY_PATH point at, wiped first (a fresh install, so a fresh evaluation). Message boxes, file dialogs and the
-''' name dialog are answered as a user would, from Replies in order; with none queued a message
-''' box gets its first button. Each message box's text is kept in Shown.
+''' name dialog are answered as a user would, from Replies in order; a message box whose buttons
+''' don't hold the next reply gets its first button. Each message box's text is kept in Shown.
 ''' </summary>
 Public Module Harness
     Public Replies As New Queue(Of String)
@@ -40,14 +40,18 @@ Public Module Harness
 
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            If Pending Then Exit Sub
+            If Not (f.Visible And f.Enabled) Then Continue For
+            ' Mono's message box keeps its text here.
             Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
             If text IsNot Nothing Then
                 Shown.Add(text.GetValue(f))
-                Press(f, If(Replies.Count > 0, Replies.Dequeue(), f.Controls.OfType(Of Button).First().Text))
-            ElseIf f.GetType().Name = "DialogForm" AndAlso f.Visible Then
+                Dim buttons As List(Of String) = f.Controls.OfType(Of Button).Select(Function(b) b.Text.Replace("&", "")).ToList()
+                Press(f, If(Replies.Count > 0 AndAlso buttons.Contains(Replies.Peek()), Replies.Dequeue(), buttons(0)))
+            ElseIf f.GetType().Name = "DialogForm" Then
                 f.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = Replies.Dequeue()
-                Press(f, If(f.Text = "Open", "Open", "Save"))
-            ElseIf TypeOf f Is frmEdit AndAlso f.Visible Then
+                Press(f, f.Text.Replace(" As", ""))
+            ElseIf TypeOf f Is frmEdit Then
                 Dim reply As String = Replies.Dequeue()
                 If reply <> "Cancel" Then DirectCast(f, frmEdit).txtName.Text = reply
                 Press(f, If(reply = "Cancel", "Cancel", "OK"))
@@ -55,8 +59,15 @@ Public Module Harness
         Next
     End Sub
 
+    ' The button is pressed from the message loop, so a box that it opens is answered too.
+    Private Pending As Boolean
+
     Private Sub Press(ByVal f As Form, ByVal caption As String)
-        f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = caption).PerformClick()
+        Pending = True
+        f.BeginInvoke(Sub()
+                          Pending = False
+                          f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = caption).PerformClick()
+                      End Sub)
     End Sub
 
     ''' <summary>
