@@ -143,9 +143,9 @@ Partial Public Class frmRegistry
             End If
         End If
 
-        ' FINDTYPE PICKS THE COLUMN TO HIGHLIGHT: THE NAME FOR DATA AND SUBITEMS(1) FOR VALUE. IN
-        ' BOTH MATCHSTRING BRANCHES THE WHOLE TEXT IS COMPARED, AND ONLY CASESENSITIVE CHANGES THE
-        ' COMPARE METHOD.
+        ' FINDTYPE PICKS THE COLUMN TO HIGHLIGHT: THE NAME FOR DATA AND SUBITEMS(1) FOR VALUE. WITH
+        ' MATCHSTRING THE WHOLE TEXT IS COMPARED; A PART SEARCH OF VALUE DATA LOOKS FOR THE TEXT IN IT.
+        ' CASESENSITIVE CHANGES ONLY THE COMPARE METHOD.
         Select Case RegFind.FindType
             Case "KEY"
                 RegFind.LastHitType = "KEY"
@@ -206,13 +206,13 @@ Partial Public Class frmRegistry
                             End If
                         Else
                             If RegFind.CaseSensitive Then
-                                If StrComp(RegFind.Value, lvwReg.Items.Item(lp).SubItems(1).Text, CompareMethod.Binary) = 0 Then
+                                If InStr(lvwReg.Items.Item(lp).SubItems(1).Text, RegFind.Value, CompareMethod.Binary) > 0 Then
                                     lvwReg.Items.Item(lp).Focused = True
                                     lvwReg.Items.Item(lp).Selected = True
                                     Exit For
                                 End If
                             Else
-                                If StrComp(RegFind.Value, lvwReg.Items.Item(lp).SubItems(1).Text, CompareMethod.Text) = 0 Then
+                                If InStr(lvwReg.Items.Item(lp).SubItems(1).Text, RegFind.Value, CompareMethod.Text) > 0 Then
                                     lvwReg.Items.Item(lp).Focused = True
                                     lvwReg.Items.Item(lp).Selected = True
                                     Exit For
