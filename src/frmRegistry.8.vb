@@ -199,9 +199,11 @@ Partial Public Class frmRegistry
 
     Private Sub frmRegistry_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If MsgBox("Quit application?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation) = MsgBoxResult.Yes Then
+            ' The evaluation message comes before CloseForms closes this window: after that, Mono
+            ' never shows it and the program hangs.
+            PopupDemoMessage(False)
             CloseForms()
             e.Cancel = False
-            If PopupDemoMessage(False) Then Exit Sub
         Else
             ' Cancelling keeps the form open.
             e.Cancel = True
