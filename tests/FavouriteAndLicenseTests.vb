@@ -80,7 +80,22 @@ Public Class AboutAndRegistrationTests
     End Sub
 
     <Fact>
+    Public Sub EvaluationWarnsAfterTwelveHoursOfMinuteTicks()
+        Run(Sub(frm)
+                Dim tick As MethodInfo = GetType(Timer).GetMethod("OnTick", BindingFlags.NonPublic Or BindingFlags.Instance)
+                For minute As Integer = 1 To 720
+                    tick.Invoke(frm.tmrCheck, {EventArgs.Empty})
+                Next
+                Assert.Equal(1, Shown.Count)
+                tick.Invoke(frm.tmrCheck, {EventArgs.Empty})
+                Assert.StartsWith("Evaluation copy only allows program to run 12 hours continuously.", Shown.Last())
+                Assert.False(frm.tmrCheck.Enabled)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ExpiredEvaluationRefusesEdits()
+
         Run(Sub(frm)
                 Registry.CurrentUser.OpenSubKey(DEMO_REG_PATH, True).SetValue("Inst", Format(Now.AddYears(-1), "yyyyMdd"))
             End Sub)
