@@ -124,13 +124,9 @@ Public Class frmFind
         RegFind.CaseSensitive = chkCase.Checked
         modMain.frmRegistry.ClearFindDetails()
         Me.Hide()
-
-        Cursor.Current = Cursors.WaitCursor
-        RegFind.isFind = True
-        modMain.frmRegistry.FindNext()
-        RegFind.isFind = False
-        Cursor.Current = Cursors.Default
+        modMain.frmRegistry.mnuSearchNext.PerformClick()
     End Sub
+
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         Me.Hide()
