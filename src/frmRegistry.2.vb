@@ -167,29 +167,14 @@ Partial Public Class frmRegistry
     End Function
 
     Public Function SimpleByteArrayToMS(ByVal arrInput() As Byte) As String()
-        Dim i As Integer
-        Dim Ctr As Integer
         Dim mString() As String
-        Dim TempString As String
 
-
-        ' Bytes 0 and 10 are skipped, and each CR (13) closes one string. For example, "ab", CR,
-        ' LF, "c", CR, LF gives {"ab", "c"}. With no CR the result is Nothing, and bytes after the
-        ' final CR are not returned.
-        For i = 0 To arrInput.Length - 1
-            If arrInput(i) <> 0 AndAlso arrInput(i) <> 10 Then ' Don't read the NULLs and the LF
-                If arrInput(i) = 13 Then
-                    ' CR
-                    ReDim Preserve mString(Ctr)
-                    mString(mString.GetUpperBound(0)) = mString(mString.GetUpperBound(0)) & TempString
-                    TempString = ""
-                    Ctr = Ctr + 1
-                Else
-                    ' Chr maps each byte to one character, so multi-byte text is not decoded.
-                    TempString = TempString & Chr(arrInput(i))
-                End If
-            End If
-        Next
+        ' The bytes are the UTF-16 text that StringToByteArray wrote, and each CR LF closes one
+        ' string. For example, "ab", CR, LF, "c", CR, LF gives {"ab", "c"}. With no CR LF the
+        ' result is Nothing, and text after the final CR LF is not returned.
+        mString = Split(System.Text.Encoding.Unicode.GetString(arrInput), vbCrLf)
+        If mString.GetUpperBound(0) = 0 Then Return Nothing
+        ReDim Preserve mString(mString.GetUpperBound(0) - 1)
 
         SimpleByteArrayToMS = mString
 
@@ -713,6 +698,8 @@ Partial Public Class frmRegistry
             LoadPrevSettings()
         Else
             ImportRegistry(ImportFile)
+            ' The file given at start is offered once; later refreshes restore the last key.
+            ImportFile = ""
         End If
 
         ' Set only after the reload and restore have finished.

@@ -327,7 +327,7 @@ Partial Public Class frmRegistry
 
     Private Sub mnuViewBoth_Click(ByVal sender As Object, _
                                   ByVal e As System.EventArgs) Handles mnuViewBoth.Click
-        mnuViewBoth.Checked = Not mnuViewBoth.Checked
+        mnuViewBoth.Checked = True
         If mnuViewBoth.Checked = True Then
             mnuViewKeys.Checked = False
             mnuViewValues.Checked = False
@@ -339,24 +339,18 @@ Partial Public Class frmRegistry
             tvwReg.Height = 142
             lvwReg.Top = 146
             lvwReg.Height = 102
-        Else
-            ' Keys and Values were cleared when Both was checked, so unchecking Both hides both
-            ' controls and no view is shown.
-            lvwReg.Visible = False
-            tvwReg.Visible = False
         End If
     End Sub
 
     Private Sub mnuViewValues_Click(ByVal sender As Object, _
                                     ByVal e As System.EventArgs) Handles mnuViewValues.Click
-        mnuViewValues.Checked = Not mnuViewValues.Checked
+        mnuViewValues.Checked = True
         If mnuViewValues.Checked = True Then
             mnuViewKeys.Checked = False
             mnuViewBoth.Checked = False
             lvwReg.Visible = True
             lvwReg.Top = 10
-            ' The list fills the form less 50 pixels; a 320-pixel form gives 270. Unchecking
-            ' Values changes nothing here.
+            ' The list fills the form less 50 pixels; a 320-pixel form gives 270.
             lvwReg.Height = Me.Height - 50
             tvwReg.Visible = False
         End If
@@ -364,13 +358,13 @@ Partial Public Class frmRegistry
 
     Private Sub mnuViewKeys_Click(ByVal sender As Object, _
                                   ByVal e As System.EventArgs) Handles mnuViewKeys.Click
-        mnuViewKeys.Checked = Not mnuViewKeys.Checked
+        mnuViewKeys.Checked = True
         If mnuViewKeys.Checked = True Then
             mnuViewValues.Checked = False
             mnuViewBoth.Checked = False
             tvwReg.Visible = True
             tvwReg.Top = 10
-            ' The tree fills the form less 50 pixels. Unchecking Keys changes nothing here.
+            ' The tree fills the form less 50 pixels.
             tvwReg.Height = Me.Height - 50
             lvwReg.Visible = False
         End If

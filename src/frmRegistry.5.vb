@@ -217,13 +217,14 @@ Partial Public Class frmRegistry
                     If RegFind.MatchString Then
                         If RegFind.CaseSensitive Then
                             Try
-                                ' Both the contents and the key path must match before the
-                                ' last-hit test runs. A failure in GetValue or the conversion is
-                                ' logged, and the loop moves on to the next value.
-                                If StrComp(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Binary) = 0 AndAlso _
-                                StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 Then
+                                ' In the last hit's key the match is passed or, after it, a new
+                                ' hit; in any other key it is a hit once the last hit is passed.
+                                ' A failure in GetValue or the conversion is logged, and the loop
+                                ' moves on to the next value.
+                                If StrComp(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Binary) = 0 Then
                                     '   check to see if the last hit is the same as this one if not then restart search here
-                                    If StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
+                                    If StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 AndAlso _
+                                    StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
                                         RegFind.PassLastHit = True
                                     ElseIf RegFind.PassLastHit Then
                                         '   this is a hit so tag it and exit
@@ -241,10 +242,10 @@ Partial Public Class frmRegistry
                             End Try
                         Else
                             Try
-                                If StrComp(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Text) = 0 AndAlso _
-                                StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 Then
+                                If StrComp(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Text) = 0 Then
                                     '   check to see if the last hit is the same as this one if not then restart search here
-                                    If StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
+                                    If StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 AndAlso _
+                                    StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
                                         RegFind.PassLastHit = True
                                     ElseIf RegFind.PassLastHit Then
                                         '   this is a hit so tag it and exit
@@ -262,10 +263,10 @@ Partial Public Class frmRegistry
                     Else
                         If RegFind.CaseSensitive Then
                             Try
-                                If InStr(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Binary) > 0 AndAlso _
-                                StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 Then
+                                If InStr(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Binary) > 0 Then
                                     '   check to see if the last hit is the same as this one if not then restart search here
-                                    If StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
+                                    If StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 AndAlso _
+                                    StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
                                         RegFind.PassLastHit = True
                                     ElseIf RegFind.PassLastHit Then
                                         '   this is a hit so tag it and exit
@@ -281,10 +282,10 @@ Partial Public Class frmRegistry
                             End Try
                         Else
                             Try
-                                If InStr(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Text) > 0 AndAlso _
-                                StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 Then
+                                If InStr(Convert.ToString(rkey.GetValue(values(x))), RegFind.Value, CompareMethod.Text) > 0 Then
                                     '   check to see if the last hit is the same as this one if not then restart search here
-                                    If StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
+                                    If StrComp(RegFind.LastHit, "\" & HKey & "\" & SubKey, CompareMethod.Text) = 0 AndAlso _
+                                    StrComp(RegFind.LastHitName, Convert.ToString(rkey.GetValue(values(x))), CompareMethod.Text) = 0 Then
                                         RegFind.PassLastHit = True
                                     ElseIf RegFind.PassLastHit Then
                                         '   this is a hit so tag it and exit
@@ -323,10 +324,10 @@ Partial Public Class frmRegistry
                                     tmpFind = "\" & HKey & "\" & SubKey & "\" & subkeys(x)
                                 End If
                                 ' Reaching the previously found key marks it as passed. Any other
-                                ' path carrying the same name counts as a new hit.
+                                ' path carrying the same name counts as a new hit once it is passed.
                                 If StrComp(RegFind.LastHit, tmpFind, CompareMethod.Text) = 0 Then
                                     RegFind.PassLastHit = True
-                                Else
+                                ElseIf RegFind.PassLastHit Then
                                     RegFind.FindType = "KEY"
                                     ' At the hive root SubKey is empty, so this yields a leading
                                     ' separator, for example "\Foo".
@@ -346,7 +347,8 @@ Partial Public Class frmRegistry
                                     tmpFind = "\" & HKey & "\" & SubKey & "\" & subkeys(x)
                                 End If
                                 If StrComp(RegFind.LastHit, tmpFind, CompareMethod.Text) = 0 Then
-                                Else
+                                    RegFind.PassLastHit = True
+                                ElseIf RegFind.PassLastHit Then
                                     '  this is a hit so tag it and exit
                                     RegFind.FindType = "KEY"
                                     RegFind.SubKey = SubKey & "\" & subkeys(x)
@@ -367,7 +369,7 @@ Partial Public Class frmRegistry
                                 End If
                                 If StrComp(RegFind.LastHit, tmpFind, CompareMethod.Text) = 0 Then
                                     RegFind.PassLastHit = True
-                                Else
+                                ElseIf RegFind.PassLastHit Then
                                     RegFind.FindType = "KEY"
                                     RegFind.SubKey = SubKey & "\" & subkeys(x)
                                     RegFind.HKey = HKey
@@ -473,6 +475,7 @@ Partial Public Class frmRegistry
                                     RegFind.FindType = "VALUE"
                                     RegFind.FoundSubKey = SubKey    '   set the subkey where the data was found
                                     RegFind.FoundHKey = HKey        '   set the hk that the data was found on 
+                                    RegFind.LastHitName = Convert.ToString(rkey.GetValue(values(x)))
                                     GoTo FoundOne
                                 End If
                             Catch ex As Exception
@@ -485,6 +488,7 @@ Partial Public Class frmRegistry
                                     RegFind.FindType = "VALUE"
                                     RegFind.FoundSubKey = SubKey    '   set the subkey where the data was found
                                     RegFind.FoundHKey = HKey        '   set the hk that the data was found on 
+                                    RegFind.LastHitName = Convert.ToString(rkey.GetValue(values(x)))
                                     GoTo FoundOne
                                 End If
                             Catch ex As Exception
@@ -498,6 +502,7 @@ Partial Public Class frmRegistry
                                     RegFind.FindType = "VALUE"
                                     RegFind.FoundSubKey = SubKey    '   set the subkey where the data was found
                                     RegFind.FoundHKey = HKey        '   set the hk that the data was found on 
+                                    RegFind.LastHitName = Convert.ToString(rkey.GetValue(values(x)))
                                     GoTo FoundOne
                                 End If
                             Catch ex As Exception

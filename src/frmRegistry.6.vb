@@ -143,6 +143,13 @@ Partial Public Class frmRegistry
             End If
         End If
 
+        ' A SEARCH WITH NO HIT PUTS REGFIND BACK ON THE SELECTED KEY, AS SELECTING IT DOES.
+        If Not RegFind.Pause Then
+            RegFind.HKey = TrimHKey(CStr(tvwReg.SelectedNode.Tag))
+            RegFind.SubKey = GetSubKey(CStr(tvwReg.SelectedNode.Tag))
+            RegFind.FoundTag = CStr(tvwReg.SelectedNode.Tag)
+        End If
+
         ' FINDTYPE PICKS THE COLUMN TO HIGHLIGHT: THE NAME FOR DATA AND SUBITEMS(1) FOR VALUE. WITH
         ' MATCHSTRING THE WHOLE TEXT IS COMPARED; A PART SEARCH OF VALUE DATA LOOKS FOR THE TEXT IN IT.
         ' CASESENSITIVE CHANGES ONLY THE COMPARE METHOD.

@@ -182,6 +182,8 @@ Partial Public Class frmRegistry
                 tvwReg.SelectedNode.Tag = "\" & RegFind.HKey & "\" & RegModify.Base
 
                 .Text = RegModify.Value
+                ' The status line, RegFind and the saved last path follow the new tag.
+                tvwReg_AfterSelect(tvwReg, New TreeViewEventArgs(tvwReg.SelectedNode))
 
                 If Not (TempRegKey Is Nothing) Then
                     TempRegKey.Close()

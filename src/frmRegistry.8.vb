@@ -224,6 +224,9 @@ Partial Public Class frmRegistry
             tmrCheck.Enabled = False
             MsgBox("Evaluation copy only allows program to run 12 hours continuously." & vbCrLf _
                 & "Click OK to close program.", MsgBoxStyle.Critical)
+            ' The program closes without asking "Quit application?" again.
+            RemoveHandler MyBase.Closing, AddressOf frmRegistry_Closing
+            CloseForms()
             Exit Sub
         End If
     End Sub

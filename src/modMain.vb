@@ -136,14 +136,14 @@ Module modMain
             Call SetLastRun()
         End If
 
-        If (CLng(LastRun) > CLng(Format(Now(), "yyyyMdd"))) Then
+        If StoredDate(LastRun) > Today Then
             DemoExpired = True
         Else
             DemoExpired = False
         End If
 
         If DemoExpired = False Then
-            RunningDays = CLng(LastRun) - CLng(Instalation)
+            RunningDays = DateDiff(DateInterval.Day, StoredDate(Instalation), Today)
             If RunningDays > TotalDays Or RunningDays < 0 Then
                 DemoExpired = True
             Else
@@ -157,6 +157,13 @@ Module modMain
             key = Nothing
         End If
         objReg = Nothing
+    End Function
+
+    ' The dates are stored as Format(Now, "yyyyMdd"): seven digits have a one-digit month, eight a
+    ' two-digit one. A date not stored yet is the one SetLastRun has just written, today.
+    Private Function StoredDate(ByVal Value As String) As Date
+        If Value Is Nothing Then Return Today
+        Return DateSerial(Left(Value, 4), Mid(Value, 5, Len(Value) - 6), Right(Value, 2))
     End Function
 
     Private Sub SetLastRun()

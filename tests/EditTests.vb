@@ -75,7 +75,9 @@ Public Class NameDialogTests
                 Open(frm, "HKEY_CURRENT_USER", "software")
                 Replies.Enqueue("Typed")
                 frm.mnuEditKey.PerformClick()
+                Assert.Equal("\HKCU\software\Typed", frm.StatBar.Text)
                 frm.mnuToolRefresh.PerformClick()
+                Assert.Equal("\HKCU\software\typed", frm.tvwReg.SelectedNode.Tag)
                 Assert.NotNull(Registry.CurrentUser.OpenSubKey("NewKey1"))
                 Assert.NotNull(Registry.CurrentUser.OpenSubKey("Software\Typed"))
                 Assert.Null(Registry.CurrentUser.OpenSubKey("Software\NewKey1"))
@@ -94,7 +96,13 @@ Public Class NameDialogTests
                 KeyMenuTests.CheckTree("Software\After")
                 Assert.Null(Registry.CurrentUser.OpenSubKey("Software\Before"))
                 Assert.Equal("\HKCU\software\After", frm.tvwReg.SelectedNode.Tag)
+                Assert.Equal("\HKCU\software\After", frm.StatBar.Text)
+                Pick(frm, "Text")
+                Replies.Enqueue("Moved")
+                frm.mnuItmRename.PerformClick()
+                Assert.Equal("hello", Registry.CurrentUser.OpenSubKey("Software\After").GetValue("Moved"))
             End Sub)
+        Restart(Sub(frm) Assert.Equal("\HKCU\software\after", frm.tvwReg.SelectedNode.Tag))
     End Sub
 
     <Fact>

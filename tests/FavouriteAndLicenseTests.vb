@@ -90,15 +90,29 @@ Public Class AboutAndRegistrationTests
                 tick.Invoke(frm.tmrCheck, {EventArgs.Empty})
                 Assert.StartsWith("Evaluation copy only allows program to run 12 hours continuously.", Shown.Last())
                 Assert.False(frm.tmrCheck.Enabled)
+                Assert.True(frm.IsDisposed)
+                Assert.DoesNotContain("Quit application?", Shown)
+            End Sub)
+    End Sub
+
+    ' Sets the install and the last run back by days, written as the program writes them.
+    Private Shared Sub InstalledDaysAgo(ByVal days As Integer)
+        Run(Sub(frm)
+                For Each stored As String In {"Inst", "LR"}
+                    Registry.CurrentUser.OpenSubKey(DEMO_REG_PATH, True).SetValue(stored, Format(Now.AddDays(-days), "yyyyMdd"))
+                Next
             End Sub)
     End Sub
 
     <Fact>
-    Public Sub ExpiredEvaluationRefusesEdits()
+    Public Sub EvaluationCountsDaysFromInstallToToday()
+        InstalledDaysAgo(3)
+        Restart(Sub(frm) Assert.Contains("Expired in 4 day(s).", Shown(0)))
+    End Sub
 
-        Run(Sub(frm)
-                Registry.CurrentUser.OpenSubKey(DEMO_REG_PATH, True).SetValue("Inst", Format(Now.AddYears(-1), "yyyyMdd"))
-            End Sub)
+    <Fact>
+    Public Sub ExpiredEvaluationRefusesEdits()
+        InstalledDaysAgo(8)
         Restart(Sub(frm)
                     Assert.StartsWith("Evaluation copy of Registry Editor already expired.", Shown(0))
                     Open(frm, "HKEY_CURRENT_USER", "software")

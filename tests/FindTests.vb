@@ -90,4 +90,59 @@ Public Class FindTests
                 Assert.True(modMain.frmFind.Visible)
             End Sub)
     End Sub
+
+    ' Each option takes its own branch of the resumed search; every one must reach each hit in turn.
+    Private Shared ReadOnly Options()() As Boolean = {({False, False}), ({True, False}), ({False, True}), ({True, True})}
+
+    <Fact>
+    Public Sub FindNextReachesValueDataInAnotherKey()
+        Run(Sub(frm)
+                Registry.CurrentUser.CreateSubKey("Software\Acme\Tools").SetValue("Memo", "needle")
+                Registry.LocalMachine.CreateSubKey("Software\Zeta\Gizmo").SetValue("Shade", "needle")
+                frm.mnuToolRefresh.PerformClick()
+                For Each opt In Options
+                    Open(frm, "HKEY_CURRENT_USER", "software", "acme")
+                    Find(frm, "needle", False, False, True, opt(0), opt(1))
+                    Assert.Equal("\HKCU\software\acme\tools", frm.tvwReg.SelectedNode.Tag)
+                    frm.mnuSearchNext.PerformClick()
+                    Assert.Equal("\HKLM\software\zeta\gizmo", frm.tvwReg.SelectedNode.Tag)
+                    Assert.Equal("Shade", Highlighted(frm))
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FindNextWalksKeyHitsInEveryHiveWithWholeOrCase()
+        Run(Sub(frm)
+                For Each hive As RegistryKey In {Registry.ClassesRoot, Registry.CurrentUser, Registry.LocalMachine}
+                    hive.CreateSubKey("Software\Gizmo")
+                Next
+                frm.mnuToolRefresh.PerformClick()
+                For Each opt In Options.Skip(1)
+                    Open(frm)
+                    Find(frm, "gizmo", True, False, False, opt(0), opt(1))
+                    For Each hit As String In {"\HKCR\software\gizmo", "\HKCU\software\gizmo", "\HKLM\software\gizmo"}
+                        Assert.Equal(hit, frm.tvwReg.SelectedNode.Tag)
+                        Shown.Clear()
+                        Replies.Enqueue("No")
+                        frm.mnuSearchNext.PerformClick()
+                    Next
+                    Assert.StartsWith("Finished searching through the registry.", Shown.Single())
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SearchWithNoHitLeavesKeyMenuOnSelectedKey()
+        Run(Sub(frm)
+                Registry.CurrentUser.CreateSubKey("Software\Acme\Tools")
+                Registry.CurrentUser.CreateSubKey("Software\Acme\Gizmo")
+                Open(frm, "HKEY_CURRENT_USER", "software", "acme")
+                Replies.Enqueue("No")
+                Find(frm, "nomatchxyz", True, False, False)
+                Assert.Equal("\HKCU\software\acme", frm.StatBar.Text)
+                frm.mnuConDelete.PerformClick()
+                Assert.Null(Registry.CurrentUser.OpenSubKey("Software\Acme"))
+            End Sub)
+    End Sub
 End Class

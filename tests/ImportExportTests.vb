@@ -70,6 +70,11 @@ Public Class ImportExportTests
         Run(Sub(frm)
                 Assert.Equal("Do you want to import registry from " & file & "?", Shown(1))
                 Assert.Equal("1", Registry.CurrentUser.OpenSubKey("Software\Given").GetValue("v"))
+                Dim asked As Integer = Shown.Count
+                Open(frm, "HKEY_CURRENT_USER", "software", "given")
+                frm.mnuToolRefresh.PerformClick()
+                Assert.Equal(asked, Shown.Count)
+                Assert.Equal("\HKCU\software\given", frm.tvwReg.SelectedNode.Tag)
             End Sub, file)
     End Sub
 

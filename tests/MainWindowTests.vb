@@ -104,13 +104,13 @@ Public Class KeyMenuTests
             End Sub)
     End Sub
 
-    ' A key with a value of each kind and a subkey with a value of its own.
+    ' A key with a value of each kind, its multi-string beyond ASCII, and a subkey with a value of its own.
     Friend Shared Sub MakeTree(ByVal path As String)
         Dim key As RegistryKey = Registry.CurrentUser.CreateSubKey(path)
         key.SetValue("Text", "hello")
         key.SetValue("Number", 26, RegistryValueKind.DWord)
         key.SetValue("Bytes", New Byte() {10, 255}, RegistryValueKind.Binary)
-        key.SetValue("Lines", New String() {"a", "b"}, RegistryValueKind.MultiString)
+        key.SetValue("Lines", New String() {"Plzeň", "čaj €5"}, RegistryValueKind.MultiString)
         key.SetValue("Path", "%HOME%\x", RegistryValueKind.ExpandString)
         key.CreateSubKey("Child").SetValue("Inner", "deep")
     End Sub
@@ -120,7 +120,7 @@ Public Class KeyMenuTests
         Assert.Equal("hello", key.GetValue("Text"))
         Assert.Equal(26, key.GetValue("Number"))
         Assert.Equal(New Byte() {10, 255}, key.GetValue("Bytes"))
-        Assert.Equal(New String() {"a", "b"}, key.GetValue("Lines"))
+        Assert.Equal(New String() {"Plzeň", "čaj €5"}, key.GetValue("Lines"))
         Assert.Equal("%HOME%\x", key.GetValue("Path", Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames))
         Assert.Equal(RegistryValueKind.ExpandString, key.GetValueKind("Path"))
         Assert.Equal("deep", key.OpenSubKey("Child").GetValue("Inner"))
@@ -143,16 +143,16 @@ Public Class ValueMenuTests
     <Fact>
     Public Sub CopyThenPasteWritesValueInAnotherKey()
         Run(Sub(frm)
-                Registry.CurrentUser.CreateSubKey("Software\A").SetValue("Lines", New String() {"x", "y"}, RegistryValueKind.MultiString)
+                Registry.CurrentUser.CreateSubKey("Software\A").SetValue("Lines", New String() {"x", "čaj €5"}, RegistryValueKind.MultiString)
                 Registry.CurrentUser.CreateSubKey("Software\B")
                 Open(frm, "HKEY_CURRENT_USER", "software", "a")
                 Pick(frm, "Lines")
                 frm.mnuItmCopy.PerformClick()
                 Open(frm, "HKEY_CURRENT_USER", "software", "b")
                 frm.mnuItmPaste.PerformClick()
-                Assert.Equal(New String() {"x", "y"}, Registry.CurrentUser.OpenSubKey("Software\B").GetValue("Lines"))
+                Assert.Equal(New String() {"x", "čaj €5"}, Registry.CurrentUser.OpenSubKey("Software\B").GetValue("Lines"))
                 Assert.NotNull(Registry.CurrentUser.OpenSubKey("Software\A").GetValue("Lines"))
-                Assert.Equal({"Lines", "x" & vbCrLf & "y" & vbCrLf, "MultiString"}, Row(frm, "Lines"))
+                Assert.Equal({"Lines", "x" & vbCrLf & "čaj €5" & vbCrLf, "MultiString"}, Row(frm, "Lines"))
             End Sub)
     End Sub
 
@@ -184,9 +184,13 @@ Public Class ViewAndRefreshTests
                 frm.mnuViewKeys.PerformClick()
                 Assert.True(frm.tvwReg.Visible)
                 Assert.False(frm.lvwReg.Visible)
+                frm.mnuViewKeys.PerformClick()
+                Assert.True(frm.tvwReg.Visible And frm.mnuViewKeys.Checked)
                 frm.mnuViewBoth.PerformClick()
                 Assert.True(frm.tvwReg.Visible And frm.lvwReg.Visible)
                 Assert.Equal(146, frm.lvwReg.Top)
+                frm.mnuViewBoth.PerformClick()
+                Assert.True(frm.tvwReg.Visible And frm.lvwReg.Visible And frm.mnuViewBoth.Checked)
                 frm.mnuViewStatus.PerformClick()
                 Assert.False(frm.StatBar.Visible)
                 frm.mnuViewStatus.PerformClick()
