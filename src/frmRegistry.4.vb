@@ -328,46 +328,40 @@ Partial Public Class frmRegistry
     Private Sub mnuViewBoth_Click(ByVal sender As Object, _
                                   ByVal e As System.EventArgs) Handles mnuViewBoth.Click
         mnuViewBoth.Checked = True
-        If mnuViewBoth.Checked = True Then
-            mnuViewKeys.Checked = False
-            mnuViewValues.Checked = False
-            lvwReg.Visible = True
-            tvwReg.Visible = True
-            ' Fixed layout: the tree spans 2 to 144 and the list 146 to 248, leaving a 2-pixel
-            ' gap.
-            tvwReg.Top = 2
-            tvwReg.Height = 142
-            lvwReg.Top = 146
-            lvwReg.Height = 102
-        End If
+        mnuViewKeys.Checked = False
+        mnuViewValues.Checked = False
+        lvwReg.Visible = True
+        tvwReg.Visible = True
+        ' Fixed layout: the tree spans 2 to 144 and the list 146 to 248, leaving a 2-pixel
+        ' gap.
+        tvwReg.Top = 2
+        tvwReg.Height = 142
+        lvwReg.Top = 146
+        lvwReg.Height = 102
     End Sub
 
     Private Sub mnuViewValues_Click(ByVal sender As Object, _
                                     ByVal e As System.EventArgs) Handles mnuViewValues.Click
         mnuViewValues.Checked = True
-        If mnuViewValues.Checked = True Then
-            mnuViewKeys.Checked = False
-            mnuViewBoth.Checked = False
-            lvwReg.Visible = True
-            lvwReg.Top = 10
-            ' The list fills the form less 50 pixels; a 320-pixel form gives 270.
-            lvwReg.Height = Me.Height - 50
-            tvwReg.Visible = False
-        End If
+        mnuViewKeys.Checked = False
+        mnuViewBoth.Checked = False
+        lvwReg.Visible = True
+        lvwReg.Top = 10
+        ' The list fills the form less 50 pixels; a 320-pixel form gives 270.
+        lvwReg.Height = Me.Height - 50
+        tvwReg.Visible = False
     End Sub
 
     Private Sub mnuViewKeys_Click(ByVal sender As Object, _
                                   ByVal e As System.EventArgs) Handles mnuViewKeys.Click
         mnuViewKeys.Checked = True
-        If mnuViewKeys.Checked = True Then
-            mnuViewValues.Checked = False
-            mnuViewBoth.Checked = False
-            tvwReg.Visible = True
-            tvwReg.Top = 10
-            ' The tree fills the form less 50 pixels.
-            tvwReg.Height = Me.Height - 50
-            lvwReg.Visible = False
-        End If
+        mnuViewValues.Checked = False
+        mnuViewBoth.Checked = False
+        tvwReg.Visible = True
+        tvwReg.Top = 10
+        ' The tree fills the form less 50 pixels.
+        tvwReg.Height = Me.Height - 50
+        lvwReg.Visible = False
     End Sub
 
     '============================================================================================
