@@ -178,8 +178,11 @@ Partial Public Class frmRegistry
                 End If
 
                 ' Tags hold the full path as "\HIVE\SubKey", e.g. "\HKLM\Software\Foo\Baz". The
-                ' node keeps its place in the tree, and only its tag and text change.
+                ' node keeps its place in the tree and its text and tag change. Its subkeys are read
+                ' again under the new tag, as a first selection reads them.
                 tvwReg.SelectedNode.Tag = "\" & RegFind.HKey & "\" & RegModify.Base
+                .Nodes.Clear()
+                AddDummyNode(tvwReg.SelectedNode)
 
                 .Text = RegModify.Value
                 ' The status line, RegFind and the saved last path follow the new tag.

@@ -89,6 +89,7 @@ Public Class NameDialogTests
     Public Sub RenameKeyMovesValuesAndSubkeys()
         Run(Sub(frm)
                 KeyMenuTests.MakeTree("Software\Before")
+                Registry.CurrentUser.CreateSubKey("Software\Before\Child\Deep")
                 Open(frm, "HKEY_CURRENT_USER", "software", "before")
                 Replies.Enqueue("After")
                 frm.mnuConRename.PerformClick()
@@ -101,8 +102,18 @@ Public Class NameDialogTests
                 Replies.Enqueue("Moved")
                 frm.mnuItmRename.PerformClick()
                 Assert.Equal("hello", Registry.CurrentUser.OpenSubKey("Software\After").GetValue("Moved"))
+                Open(frm, "HKEY_CURRENT_USER", "software", "after", "child")
+                Assert.Equal("\HKCU\software\After\child", frm.StatBar.Text)
+                Pick(frm, "Inner")
+                Replies.Enqueue("Kept")
+                frm.mnuItmRename.PerformClick()
+                Assert.Equal("deep", Registry.CurrentUser.OpenSubKey("Software\After\Child").GetValue("Kept"))
+                Open(frm, "HKEY_CURRENT_USER", "software", "after", "child", "deep")
+                Replies.Enqueue("Leaf")
+                frm.mnuEditKey.PerformClick()
+                Assert.NotNull(Registry.CurrentUser.OpenSubKey("Software\After\Child\Deep\Leaf"))
             End Sub)
-        Restart(Sub(frm) Assert.Equal("\HKCU\software\after", frm.tvwReg.SelectedNode.Tag))
+        Restart(Sub(frm) Assert.Equal("\HKCU\software\after\child\deep\leaf", frm.tvwReg.SelectedNode.Tag))
     End Sub
 
     <Fact>
