@@ -5,7 +5,7 @@ Public Class MyResources
         Dim FullPath As String
         Dim assembly As Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
         Dim strm As System.IO.Stream
-        FullPath = assembly.ToString()
+        FullPath = RootNamespace
         strm = assembly.GetManifestResourceStream(FullPath & "." & ImageFile)
         GetResStream = strm
     End Function
@@ -18,5 +18,6 @@ Public Class MyResources
         Dim strm As System.IO.Stream
         strm = assembly.GetManifestResourceStream(RootNamespace & "." & ImageFile)
         GetResIcon = New System.Drawing.Icon(strm)
+        strm.Close()
     End Function
 End Class

@@ -47,9 +47,9 @@ Partial Public Class frmRegistry
             Case "HKCR"
                 key = Registry.ClassesRoot.OpenSubKey(subKey)
                 ' A node whose grandparent is Nothing sits directly below the top node and is a
-                ' hive itself, so its children are the hive's own subkeys. The same branch is used
-                ' when the key cannot be opened.
-                If key Is Nothing Or Node.Parent.Parent Is Nothing Then
+                ' hive itself, so its children are the hive's own subkeys. A deeper key that
+                ' cannot be opened gets no children.
+                If Node.Parent.Parent Is Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = Registry.ClassesRoot.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -60,7 +60,7 @@ Partial Public Class frmRegistry
                         ' read.
                         AddDummyNode(SubNode)
                     Next
-                Else
+                ElseIf key IsNot Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -73,7 +73,7 @@ Partial Public Class frmRegistry
 
             Case "HKCU"
                 key = Registry.CurrentUser.OpenSubKey(subKey)
-                If key Is Nothing Or Node.Parent.Parent Is Nothing Then
+                If Node.Parent.Parent Is Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = Registry.CurrentUser.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -82,7 +82,7 @@ Partial Public Class frmRegistry
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
-                Else
+                ElseIf key IsNot Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -94,7 +94,7 @@ Partial Public Class frmRegistry
                 End If
             Case "HKLM"
                 key = Registry.LocalMachine.OpenSubKey(subKey)
-                If key Is Nothing Or Node.Parent.Parent Is Nothing Then
+                If Node.Parent.Parent Is Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = Registry.LocalMachine.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -103,7 +103,7 @@ Partial Public Class frmRegistry
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
-                Else
+                ElseIf key IsNot Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -115,7 +115,7 @@ Partial Public Class frmRegistry
                 End If
             Case "HKU"
                 key = Registry.Users.OpenSubKey(subKey)
-                If key Is Nothing Or Node.Parent.Parent Is Nothing Then
+                If Node.Parent.Parent Is Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = Registry.Users.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -124,7 +124,7 @@ Partial Public Class frmRegistry
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
-                Else
+                ElseIf key IsNot Nothing Then
                     'Loop through all the registry keys and store in node.
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
@@ -496,7 +496,7 @@ Partial Public Class frmRegistry
                 Case "HKCR"
                     ' DeleteSubKey fails when the key has subkeys, and DeleteSubKeyTree then
                     ' removes the whole tree. Each call has its own Try so that a failure in the
-                    ' first never skips the second.
+                    ' first never skips the second; a key still there after both is an error.
                     Try
                         Registry.ClassesRoot.DeleteSubKey(SubKey)
                     Catch ex As Exception
@@ -505,7 +505,7 @@ Partial Public Class frmRegistry
                     Try
                         Registry.ClassesRoot.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        'just catch it
+                        If Registry.ClassesRoot.OpenSubKey(SubKey) IsNot Nothing Then Throw
                     End Try
                 Case "HKCU"
                     Try
@@ -516,7 +516,7 @@ Partial Public Class frmRegistry
                     Try
                         Registry.CurrentUser.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        'just catch it
+                        If Registry.CurrentUser.OpenSubKey(SubKey) IsNot Nothing Then Throw
                     End Try
                 Case "HKLM"
                     Try
@@ -527,7 +527,7 @@ Partial Public Class frmRegistry
                     Try
                         Registry.LocalMachine.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        'just catch it
+                        If Registry.LocalMachine.OpenSubKey(SubKey) IsNot Nothing Then Throw
                     End Try
                 Case "HKU"
                     Try
@@ -538,7 +538,7 @@ Partial Public Class frmRegistry
                     Try
                         Registry.Users.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        'just catch it
+                        If Registry.Users.OpenSubKey(SubKey) IsNot Nothing Then Throw
                     End Try
             End Select
 
@@ -600,13 +600,13 @@ Partial Public Class frmRegistry
         If StrComp(RegFind.HKey, Mid(RegFind.SubKey, 2), CompareMethod.Text) = 0 Then RegFind.SubKey = ""
         Select Case RegFind.HKey
             Case "HKCR"
-                hivekey = Registry.ClassesRoot.OpenSubKey((RegFind.SubKey))
+                hivekey = Registry.ClassesRoot.OpenSubKey((RegFind.SubKey), True)
             Case "HKCU"
-                hivekey = Registry.CurrentUser.OpenSubKey((RegFind.SubKey))
+                hivekey = Registry.CurrentUser.OpenSubKey((RegFind.SubKey), True)
             Case "HKLM"
-                hivekey = Registry.LocalMachine.OpenSubKey((RegFind.SubKey))
+                hivekey = Registry.LocalMachine.OpenSubKey((RegFind.SubKey), True)
             Case "HKU"
-                hivekey = Registry.Users.OpenSubKey((RegFind.SubKey))
+                hivekey = Registry.Users.OpenSubKey((RegFind.SubKey), True)
 
         End Select
         If hivekey IsNot Nothing Then
@@ -623,6 +623,9 @@ Partial Public Class frmRegistry
             mynewkey.Dispose()
             mynewkey = Nothing
 
+        Else
+            ' No key was created, so no node is added for it.
+            Exit Sub
         End If
 
         r = Nothing

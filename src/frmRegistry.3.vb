@@ -199,7 +199,7 @@ Partial Public Class frmRegistry
                         ' A value named "Default", in any case, is written as the "@" default
                         ' entry. This happens only for binary, DWORD and string values.
                         If StrComp(RegArray(i), "Default", CompareMethod.Text) = 0 Then
-                            sw.WriteLine("@=" & yn)
+                            sw.WriteLine("@=" & DefaultBinary & yn)
                         Else
                             ' Type 3 is binary.
                             sw.WriteLine("""" & RegArray(i) & """=hex(3):" & yn)
@@ -242,7 +242,7 @@ Partial Public Class frmRegistry
                         'convert it to a byte array first
                         b = StringToByteArray(StrValue)
                         StrValue = ByteArrayToString(b)
-                        sw.WriteLine("""" & RegArray(i) & """=hex(2):" & StrValue & """")
+                        sw.WriteLine("""" & RegArray(i) & """=hex(2):" & StrValue)
 
                     Case RegistryValueKind.None
                         yn = ""
@@ -374,8 +374,8 @@ Partial Public Class frmRegistry
 
             For ipos = 0 To RegArray.GetUpperBound(0)
                 If SubKey = "" Then
-                    ' At the hive root each child is copied to a subkey with the same name.
-                    Call CopyRegistry(HKey, RegArray(ipos), RegArray(ipos))
+                    ' At the hive root each child is copied to a subkey of the same name under NewSubKey.
+                    Call CopyRegistry(HKey, RegArray(ipos), NewSubKey & "\" & RegArray(ipos))
                 Else
                     Call CopyRegistry(HKey, SubKey & "\" & RegArray(ipos), NewSubKey & "\" & RegArray(ipos))
                 End If

@@ -97,9 +97,11 @@ Partial Public Class frmRegistry
                                         If StrComp(tmpPath, "HKCR", CompareMethod.Text) = 0 Then
                                             'do notig
                                         Else
-                                            ' The key is opened writable and created when
-                                            ' OpenSubKey returns Nothing, so a header line works
-                                            ' whether or not the key exists.
+                                            ' The previous header's key is closed. The key is
+                                            ' opened writable and created when OpenSubKey returns
+                                            ' Nothing, so a header line works whether or not the
+                                            ' key exists.
+                                            If objToSave IsNot Nothing Then objToSave.Close()
                                             objToSave = Registry.ClassesRoot.OpenSubKey(tmpPath, True)
                                             If objToSave Is Nothing Then
                                                 objToSave = Registry.ClassesRoot.CreateSubKey(tmpPath)
@@ -110,6 +112,7 @@ Partial Public Class frmRegistry
                                         If StrComp(tmpPath, "HKCU", CompareMethod.Text) = 0 Then
                                             'do notig
                                         Else
+                                            If objToSave IsNot Nothing Then objToSave.Close()
                                             objToSave = Registry.CurrentUser.OpenSubKey(tmpPath, True)
                                             If objToSave Is Nothing Then
                                                 objToSave = Registry.CurrentUser.CreateSubKey(tmpPath)
@@ -120,6 +123,7 @@ Partial Public Class frmRegistry
                                         If StrComp(tmpPath, "HKLM", CompareMethod.Text) = 0 Then
                                             'do notig
                                         Else
+                                            If objToSave IsNot Nothing Then objToSave.Close()
                                             objToSave = Registry.LocalMachine.OpenSubKey(tmpPath, True)
                                             If objToSave Is Nothing Then
                                                 objToSave = Registry.LocalMachine.CreateSubKey(tmpPath)
@@ -130,6 +134,7 @@ Partial Public Class frmRegistry
                                         If StrComp(tmpPath, "HKU", CompareMethod.Text) = 0 Then
                                             'do notig
                                         Else
+                                            If objToSave IsNot Nothing Then objToSave.Close()
                                             objToSave = Registry.Users.OpenSubKey(tmpPath, True)
                                             If objToSave Is Nothing Then
                                                 objToSave = Registry.Users.CreateSubKey(tmpPath)
@@ -207,7 +212,8 @@ Partial Public Class frmRegistry
                                             lngKeyPos = InStr(2, sInputBuffer, """=hex(2):", CompareMethod.Text)
                                             sInputBuffer = Mid(sInputBuffer, lngKeyPos + 9, sInputBuffer.Length - lngKeyPos - 8)
                                             ' The bytes are the UTF-16 text that StringToByteArray wrote;
-                                            ' the closing quote is the last token, which is dropped.
+                                            ' the last token (empty after the closing space, or an older
+                                            ' file's closing quote) is dropped.
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
                                             sInputBuffer = System.Text.Encoding.Unicode.GetString(bytBinaryValue)
                                             objToSave.SetValue(sSubKey, sInputBuffer, RegistryValueKind.ExpandString)
@@ -215,15 +221,12 @@ Partial Public Class frmRegistry
                                         ElseIf StrComp(Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 4), """=U:", CompareMethod.Text) = 0 Then
                                             'String
                                             lngKeyPos = InStr(2, sInputBuffer, """=U:", CompareMethod.Text)
-                                            ' The "=U: prefix is 4 characters. The remainder after
-                                            ' it is taken exactly, as in the other branches.
-                                            sInputBuffer = Mid(sInputBuffer, lngKeyPos + 4, sInputBuffer.Length - lngKeyPos - 3)
-                                            bytBinaryValue = StringToByteArray(sInputBuffer)
-                                            sInputBuffer = ByteArrayToString(bytBinaryValue)
-                                            arrValueNames = Split(sInputBuffer, " ", -1)
-                                            For lngRecCount = 0 To arrValueNames.GetUpperBound(0)
-                                                sInputBuffer = sInputBuffer + (Convert.ToChar(arrValueNames(lngRecCount)))
-                                            Next
+                                            ' The "=U:" prefix is 5 characters. The remainder after
+                                            ' it is the hex of the UTF-16 text, as the export writes
+                                            ' it; the closing quote is the last token, which is dropped.
+                                            sInputBuffer = Mid(sInputBuffer, lngKeyPos + 5, sInputBuffer.Length - lngKeyPos - 4)
+                                            bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
+                                            sInputBuffer = System.Text.Encoding.Unicode.GetString(bytBinaryValue)
                                             objToSave.SetValue(sSubKey, sInputBuffer, RegistryValueKind.Unknown)
                                         End If
                                     End If
@@ -306,7 +309,7 @@ Partial Public Class frmRegistry
         If RegTmpValue.Name = "" Then
             mnuItmPaste.Enabled = False
         Else
-            mnuItmPaste.Enabled = False
+            mnuItmPaste.Enabled = True
         End If
 
         popupMnu.Show(lvwReg, popupLoc)

@@ -122,7 +122,7 @@ Partial Public Class frmRegistry
                     RegFind.LastHit = ""
                     ' REPEATS FULL PASSES FROM THE TOP UNTIL A HIT IS FOUND OR THE USER ANSWERS
                     ' NO. HITFOUND IS USED HERE ONLY AS THE STOP FLAG.
-                    Do Until (StartFind("", "") = True) Or hitfound = True    ' RETURN TRUE IF HIT FOUND
+                    Do Until hitfound = True OrElse (StartFind("", "") = True)    ' RETURN TRUE IF HIT FOUND
                         If MsgBox("Finished searching through the registry." & vbNewLine & vbNewLine & "Do you want to start searching again from beginning?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                             hitfound = True
                         End If
@@ -134,7 +134,7 @@ Partial Public Class frmRegistry
                 If MsgBox("Finished searching through the registry." & vbNewLine & vbNewLine & "Do you want to start searching again from beginning?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     hitfound = False
                     RegFind.LastHit = ""
-                    Do Until (StartFind("", "") = True) Or hitfound = True    ' RETURN TRUE IF HIT FOUND
+                    Do Until hitfound = True OrElse (StartFind("", "") = True)    ' RETURN TRUE IF HIT FOUND
                         If MsgBox("Finished searching through the registry." & vbNewLine & vbNewLine & "Do you want to start searching again from beginning?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                             hitfound = True
                         End If
@@ -401,6 +401,7 @@ Partial Public Class frmRegistry
             End If
             Reg = Nothing
         Catch ex As WinAPIException
+            If Not RegK Is Nothing Then RegK.Close()
             ErrLog("DeleteDetail", ex.Message)
             MsgBox("Error deleting value.")
         End Try

@@ -335,6 +335,7 @@ Partial Public Class frmRegistry
             Case "HKU"
                 If StrComp("HKU", Mid(SubKey, 2), CompareMethod.Text) = 0 Then
                     mRegKey = oReg.Users.OpenSubKey("")
+                    SubKey = ""
                 Else
                     mRegKey = oReg.Users.OpenSubKey(SubKey)
                 End If
@@ -538,9 +539,10 @@ Partial Public Class frmRegistry
         Application.DoEvents()
 
         ' The cut source is deleted only after the paste has been written and settings saved, so a
-        ' paste that is declined keeps the original.
+        ' paste that is declined keeps the original. A paste onto the source itself or below it
+        ' lies inside the source, so the source then stays.
         If isCutTree Then
-            DeletePreviousCopiedTree()
+            If InStr(1, tvwReg.SelectedNode.Tag & "\" & CurrentTmpNode.Text & "\", CutTreeTag & "\", CompareMethod.Text) <> 1 Then DeletePreviousCopiedTree()
             isCutTree = False
         End If
 
@@ -696,9 +698,10 @@ Partial Public Class frmRegistry
                 Else
                     n = SelNode.Nodes.Add(NodeX.Nodes(i).Text)
                     newRegKey = oRegKey.CreateSubKey(NodeX.Text & "\" & n.Text)
-                    ' Reopens the key named NodeX.Text so the recursive call finds the new subkey
-                    ' by name under it, as this call did for NodeX.
-                    newRegKey = oRegKey.OpenSubKey(NodeX.Text)
+                    newRegKey.Close()
+                    ' Reopens the key named NodeX.Text writable so the recursive call finds the new
+                    ' subkey by name under it and writes into it, as this call did for NodeX.
+                    newRegKey = oRegKey.OpenSubKey(NodeX.Text, True)
                     PasteTree(newRegKey, NodeX.Nodes(i), SelNode, HKey, SubKey & "\" & NodeX.Text & "\" & n.Text)
                     If Not (newRegKey Is Nothing) Then
                         newRegKey.Close()

@@ -38,8 +38,8 @@ Partial Public Class frmRegistry
         hTmp2 = RegFind.SubKey
 
         Try
-            ' A hive string other than these three matches no case, so nothing is deleted, yet the
-            ' tree below is still updated.
+            ' A hive string other than these three matches no case, so nothing is deleted and the
+            ' tree is left as it is.
             Select Case hTmp
                 Case "HKCR"
                     rReg = OpenNETCF.Win32.Registry.ClassesRoot.OpenSubKey(hTmp2)
@@ -102,6 +102,8 @@ Partial Public Class frmRegistry
                         End If
                     End If
             End Select
+            ' SNAMES is read only from a key that was opened and deleted.
+            If SNAMES Is Nothing Then Exit Sub
 
             If nNode.Parent Is Nothing Then
                 tvwReg.Nodes.Clear()

@@ -256,17 +256,21 @@ Module modMain
 
         key = Registry.ClassesRoot.CreateSubKey(".reg")
         key.SetValue("", "regfile")
+        key.Close()
 
         key = Registry.ClassesRoot.OpenSubKey("regfile")
         If key Is Nothing = True Then
             key = Registry.ClassesRoot.CreateSubKey("regfile")
         End If
+        key.Close()
         key = Registry.ClassesRoot.CreateSubKey("regfile\DefaultIcon")
         key.SetValue("", AppPath & "\Registry Editor.exe,""0""")
+        key.Close()
 
-        Registry.ClassesRoot.CreateSubKey("regfile\Shell\Open")
+        Registry.ClassesRoot.CreateSubKey("regfile\Shell\Open").Close()
         key = Registry.ClassesRoot.CreateSubKey("regfile\Shell\Open\Command")
-        key.SetValue("", """" & AppPath & "\Registry Editor.exe""%1")
+        ' The file's path is quoted, so a path with spaces stays one argument.
+        key.SetValue("", """" & AppPath & "\Registry Editor.exe"" ""%1""")
 
         If key Is Nothing = False Then
             key.Close()

@@ -12,7 +12,7 @@ Public Class ImportExportTests
         Dim file As String = RegFile("REGEDIT4", "", "[HKCU\Software\Kinds]", "@=""main""", """Text""=""hello""",
                                      """Number""=dword:0000001a", """Bytes""=hex(3):0A FF ",
                                      """Lines""=hex(7):61 00 0D 00 0A 00 62 00 0D 00 0A 00 ",
-                                     """Path""=hex(2):25 00 41 00 25 00 """, "", "[HKCU\Software\Kinds\Child]", """Inner""=""deep""")
+                                     """Path""=hex(2):25 00 41 00 25 00 """, """Plain""=U:""61 00 62 00 """, "", "[HKCU\Software\Kinds\Child]", """Inner""=""deep""")
         Run(Sub(frm)
                 Replies.Enqueue(file)
                 frm.mnuToolImport.PerformClick()
@@ -25,6 +25,7 @@ Public Class ImportExportTests
                 Assert.Equal(New String() {"a", "b"}, key.GetValue("Lines"))
                 Assert.Equal(RegistryValueKind.ExpandString, key.GetValueKind("Path"))
                 Assert.Equal("%A%", key.GetValue("Path", Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames))
+                Assert.Equal("ab", key.GetValue("Plain"))
                 Assert.Equal("deep", key.OpenSubKey("Child").GetValue("Inner"))
             End Sub)
     End Sub
@@ -45,6 +46,7 @@ Public Class ImportExportTests
                 KeyMenuTests.CheckTree("Software\Tree")
             End Sub)
         Assert.Contains("[HKCU\software\tree\child]", IO.File.ReadAllLines(file))
+        Assert.Contains("""Path""=hex(2):25 00 48 00 4F 00 4D 00 45 00 25 00 5C 00 78 00 ", IO.File.ReadAllLines(file))
     End Sub
 
     <Fact>

@@ -7,6 +7,7 @@ Public Class MainWindowTests
                 Assert.Contains("Expired in 7 day(s).", Shown(0))
                 Assert.Equal({"HKEY_CLASSES_ROOT", "HKEY_CURRENT_USER", "HKEY_LOCAL_MACHINE"}, frm.tvwReg.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
                 Assert.Equal("regfile", Registry.ClassesRoot.OpenSubKey(".reg").GetValue(""))
+                Assert.EndsWith("Registry Editor.exe"" ""%1""", Registry.ClassesRoot.OpenSubKey("regfile\Shell\Open\Command").GetValue(""))
                 Registry.CurrentUser.CreateSubKey("Software\Last").SetValue("v", "1")
                 Open(frm, "HKEY_CURRENT_USER", "software", "last")
             End Sub)
@@ -36,6 +37,8 @@ Public Class MainWindowTests
                 Assert.Equal({"Bytes", "0A FF ", "Binary"}, Row(frm, "Bytes"))
                 Assert.Equal({"Lines", "a" & vbCrLf & "b" & vbCrLf, "MultiString"}, Row(frm, "Lines"))
                 Assert.Equal({"Path", "%HOME%\x", "ExpandString"}, Row(frm, "Path"))
+                key.DeleteSubKey("Child")
+                Assert.Empty(Open(frm, "HKEY_CURRENT_USER", "software", "browse", "child").Nodes)
             End Sub)
     End Sub
 End Class
@@ -101,6 +104,13 @@ Public Class KeyMenuTests
                 CheckTree("Software\Dst\Src")
                 Assert.Null(Registry.CurrentUser.OpenSubKey("Software\Src"))
                 Assert.Equal("\HKCU\software\dst", frm.tvwReg.SelectedNode.Tag)
+                Open(frm, "HKEY_CURRENT_USER", "software", "dst", "src")
+                frm.mnuConCutTree.PerformClick()
+                Open(frm, "HKEY_CURRENT_USER", "software", "dst")
+                Replies.Enqueue("Yes")
+                frm.mnuConPaste.PerformClick()
+                Assert.Equal("Key already exists. Overwrite?", Shown.Last())
+                CheckTree("Software\Dst\Src")
             End Sub)
     End Sub
 
