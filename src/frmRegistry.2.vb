@@ -505,7 +505,8 @@ Partial Public Class frmRegistry
                     Try
                         Registry.ClassesRoot.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        If Registry.ClassesRoot.OpenSubKey(SubKey) IsNot Nothing Then Throw
+                        hivekey = Registry.ClassesRoot.OpenSubKey(SubKey)
+                        If hivekey IsNot Nothing Then Throw
                     End Try
                 Case "HKCU"
                     Try
@@ -516,7 +517,8 @@ Partial Public Class frmRegistry
                     Try
                         Registry.CurrentUser.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        If Registry.CurrentUser.OpenSubKey(SubKey) IsNot Nothing Then Throw
+                        hivekey = Registry.CurrentUser.OpenSubKey(SubKey)
+                        If hivekey IsNot Nothing Then Throw
                     End Try
                 Case "HKLM"
                     Try
@@ -527,7 +529,8 @@ Partial Public Class frmRegistry
                     Try
                         Registry.LocalMachine.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        If Registry.LocalMachine.OpenSubKey(SubKey) IsNot Nothing Then Throw
+                        hivekey = Registry.LocalMachine.OpenSubKey(SubKey)
+                        If hivekey IsNot Nothing Then Throw
                     End Try
                 Case "HKU"
                     Try
@@ -538,7 +541,8 @@ Partial Public Class frmRegistry
                     Try
                         Registry.Users.DeleteSubKeyTree(SubKey)
                     Catch ex As Exception
-                        If Registry.Users.OpenSubKey(SubKey) IsNot Nothing Then Throw
+                        hivekey = Registry.Users.OpenSubKey(SubKey)
+                        If hivekey IsNot Nothing Then Throw
                     End Try
             End Select
 
