@@ -252,7 +252,7 @@ Partial Public Class frmRegistry
 
 #Region "Copy Tree"
 
-    Private Sub mnunConCopyTree_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnunConCopyTree.Click
+    Private Sub mnuConCopyTree_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuConCopyTree.Click
         If PopupDemoMessage(False) Then
             Exit Sub
         End If

@@ -44,7 +44,7 @@ Partial Public Class frmRegistry
     Friend WithEvents mnuConRename As System.Windows.Forms.MenuItem
     Friend WithEvents mnuConExport As System.Windows.Forms.MenuItem
     Friend WithEvents mnuConCopy As System.Windows.Forms.MenuItem
-    Friend WithEvents mnunConCopyTree As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuConCopyTree As System.Windows.Forms.MenuItem
     Friend WithEvents mnuConCutTree As System.Windows.Forms.MenuItem
     Friend WithEvents mnuConFav As System.Windows.Forms.MenuItem
     Friend WithEvents mnuConRefresh As System.Windows.Forms.MenuItem
@@ -54,7 +54,7 @@ Partial Public Class frmRegistry
     Friend WithEvents mnuItmCopy As System.Windows.Forms.MenuItem
     Friend WithEvents mnuItmCut As System.Windows.Forms.MenuItem
     Friend WithEvents mnuItmRefresh As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuEdit As System.Windows.Forms.MenuItem
     Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
     Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
     Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
@@ -89,7 +89,7 @@ Partial Public Class frmRegistry
         Me.mnuToolRefresh = New System.Windows.Forms.MenuItem()
         Me.MenuItem15 = New System.Windows.Forms.MenuItem()
         Me.mnuFileExit = New System.Windows.Forms.MenuItem()
-        Me.MenuItem1 = New System.Windows.Forms.MenuItem()
+        Me.mnuEdit = New System.Windows.Forms.MenuItem()
         Me.mnuEditKey = New System.Windows.Forms.MenuItem()
         Me.MenuItem2 = New System.Windows.Forms.MenuItem()
         Me.mnuEditString = New System.Windows.Forms.MenuItem()
@@ -123,7 +123,7 @@ Partial Public Class frmRegistry
         Me.MenuItem9 = New System.Windows.Forms.MenuItem()
         Me.mnuConCopy = New System.Windows.Forms.MenuItem()
         Me.MenuItem12 = New System.Windows.Forms.MenuItem()
-        Me.mnunConCopyTree = New System.Windows.Forms.MenuItem()
+        Me.mnuConCopyTree = New System.Windows.Forms.MenuItem()
         Me.mnuConCutTree = New System.Windows.Forms.MenuItem()
         Me.mnuConPaste = New System.Windows.Forms.MenuItem()
         Me.MenuItem3 = New System.Windows.Forms.MenuItem()
@@ -150,7 +150,7 @@ Partial Public Class frmRegistry
         Me.tmrCheck = New System.Windows.Forms.Timer()
         Me.StatBar = New System.Windows.Forms.TextBox()
         Me.mnuMain.MenuItems.Add(Me.mnuTool)
-        Me.mnuMain.MenuItems.Add(Me.MenuItem1)
+        Me.mnuMain.MenuItems.Add(Me.mnuEdit)
         Me.mnuMain.MenuItems.Add(Me.mnuView)
         Me.mnuMain.MenuItems.Add(Me.mnuSearch)
         Me.mnuMain.MenuItems.Add(Me.mnuFav)
@@ -214,16 +214,16 @@ Partial Public Class frmRegistry
         '
         Me.mnuFileExit.Text = "Exit"
         '
-        'MenuItem1
+        'mnuEdit
         '
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditKey)
-        Me.MenuItem1.MenuItems.Add(Me.MenuItem2)
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditString)
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditBinary)
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditDWord)
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditMultiString)
-        Me.MenuItem1.MenuItems.Add(Me.mnuEditExpString)
-        Me.MenuItem1.Text = "Edit"
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditKey)
+        Me.mnuEdit.MenuItems.Add(Me.MenuItem2)
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditString)
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditBinary)
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditDWord)
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditMultiString)
+        Me.mnuEdit.MenuItems.Add(Me.mnuEditExpString)
+        Me.mnuEdit.Text = "Edit"
         '
         'mnuEditKey
         '
@@ -351,7 +351,7 @@ Partial Public Class frmRegistry
         Me.popupMnu.MenuItems.Add(Me.MenuItem9)
         Me.popupMnu.MenuItems.Add(Me.mnuConCopy)
         Me.popupMnu.MenuItems.Add(Me.MenuItem12)
-        Me.popupMnu.MenuItems.Add(Me.mnunConCopyTree)
+        Me.popupMnu.MenuItems.Add(Me.mnuConCopyTree)
         Me.popupMnu.MenuItems.Add(Me.mnuConCutTree)
         Me.popupMnu.MenuItems.Add(Me.mnuConPaste)
         Me.popupMnu.MenuItems.Add(Me.MenuItem3)
@@ -387,9 +387,9 @@ Partial Public Class frmRegistry
         '
         Me.MenuItem12.Text = "-"
         '
-        'mnunConCopyTree
+        'mnuConCopyTree
         '
-        Me.mnunConCopyTree.Text = "Copy"
+        Me.mnuConCopyTree.Text = "Copy"
         '
         'mnuConCutTree
         '

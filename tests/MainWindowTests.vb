@@ -84,7 +84,7 @@ Public Class KeyMenuTests
                 MakeTree("Software\Src")
                 Registry.CurrentUser.CreateSubKey("Software\Dst")
                 Open(frm, "HKEY_CURRENT_USER", "software", "src")
-                frm.mnunConCopyTree.PerformClick()
+                frm.mnuConCopyTree.PerformClick()
                 Open(frm, "HKEY_CURRENT_USER", "software", "dst")
                 frm.mnuConPaste.PerformClick()
                 CheckTree("Software\Dst\Src")
