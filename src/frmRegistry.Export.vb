@@ -15,8 +15,8 @@ Partial Public Class frmRegistry
 
 #End Region
     ''' <summary>
-    ''' Shared by ExportRegistry and BackupAll with Recursive. It must be open before Recursive
-    ''' runs, because Recursive writes straight to it.
+    ''' Shared by ExportRegistry and BackupAll with ExportKey. It must be open before ExportKey
+    ''' runs, because ExportKey writes straight to it.
     ''' </summary>
     Private sw As System.IO.StreamWriter
 
@@ -100,13 +100,13 @@ Partial Public Class frmRegistry
 
                 ' Mid(sSubKey, 2) drops the first character. For a path such as "\HKLM" it
                 ' gives "HKLM", which matches the hive, so the header is skipped here because
-                ' Recursive writes "[HKLM]" itself. The comparison ignores case.
+                ' ExportKey writes "[HKLM]" itself. The comparison ignores case.
                 If StrComp(sHKey, Mid(sSubKey, 2), CompareMethod.Text) <> 0 Then
                     sw.WriteLine("[" & sHKey & "\" & sSubKey & "]")
                 End If
 
                 Cursor.Current = Cursors.WaitCursor
-                Recursive(sHKey, sSubKey, False)
+                ExportKey(sHKey, sSubKey, False)
                 sw.WriteLine("")
                 MsgBox("Export done!", MsgBoxStyle.Information)
             End If
@@ -130,7 +130,7 @@ Partial Public Class frmRegistry
     ''' subkey loop writes each section header before the call. Errors are logged and swallowed,
     ''' so a failing key ends only its own branch and its siblings still export.
     ''' </summary>
-    Private Sub Recursive(ByVal HKey As String, ByVal SubKey As String, _
+    Private Sub ExportKey(ByVal HKey As String, ByVal SubKey As String, _
            Optional ByVal IsRoot As Boolean = False)
         'used by ExportRegistry
 
@@ -262,16 +262,16 @@ Partial Public Class frmRegistry
                 If SubKey = "" Then
                     sw.WriteLine("")
                     sw.WriteLine("[" & HKey & "\" & RegArray(ipos) & "]")
-                    Call Recursive(HKey, RegArray(ipos))
+                    Call ExportKey(HKey, RegArray(ipos))
                 Else
                     sw.WriteLine("")
                     sw.WriteLine("[" & HKey & "\" & SubKey & "\" & RegArray(ipos) & "]")
-                    Call Recursive(HKey, SubKey & "\" & RegArray(ipos))
+                    Call ExportKey(HKey, SubKey & "\" & RegArray(ipos))
                 End If
             Next
 
         Catch ex As Exception
-            Call ErrLog("Recursive", ex.Message)
+            Call ErrLog("ExportKey", ex.Message)
         End Try
         ' Each recursion level closes only the key it opened, and does so even after an
         ' exception.
@@ -433,12 +433,12 @@ Partial Public Class frmRegistry
                 sw.WriteLine("REGEDIT4")
                 sw.WriteLine("")
                 Cursor.Current = Cursors.WaitCursor
-                ' No section header is written here. Recursive writes "[hive]" itself only
+                ' No section header is written here. ExportKey writes "[hive]" itself only
                 ' when the subkey matches the root marker.
                 For I = 0 To tn.Nodes.Count - 1
                     sHKey = TrimHKey(tn.Nodes(I).Tag)
                     sSubKey = GetSubKey(tn.Nodes(I).Tag)
-                    Call Recursive(sHKey, sSubKey)
+                    Call ExportKey(sHKey, sSubKey)
                 Next
                 sw.WriteLine("")
                 MsgBox("Backup done!", MsgBoxStyle.Information)

@@ -22,7 +22,7 @@ Partial Public Class frmRegistry
         RegFind.FoundTag = Replace(RegFind.FoundTag, "\\", "\")
         RegFind.LastHit = RegFind.FoundTag       'SET UP SO WE CAN START AGAIN FROM HERE
         RegFind.LastHKey = RegFind.FoundSubKey   'SET UP SO WE CAN START AGAIN FROM HERE
-        PreFind()                   ' NOT ACTUALLY A PRE FIND - BUT IS USED TO STORE POSITION
+        SelectFoundKey()
     End Sub
 
     Private Function ExpandNode(ByVal Node As System.Windows.Forms.TreeNode, ByVal Key As String) As System.Windows.Forms.TreeNode

@@ -685,7 +685,7 @@ Partial Public Class frmRegistry
     ''' Walks the tree from the root to the key named by RegFind.FoundTag, expanding each level so
     ''' placeholder nodes are replaced on the way.
     ''' </summary>
-    Public Sub PreFind()
+    Public Sub SelectFoundKey()
         Dim MyReg As OpenNETCF.Win32.Registry
         Dim RegKey As OpenNETCF.Win32.RegistryKey
         Try
@@ -758,7 +758,7 @@ Partial Public Class frmRegistry
             If RegKey Is Nothing Then
                 RegKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
             End If
-            ' The saved path becomes the search target, so PreFind reopens the last visited key.
+            ' The saved path becomes the search target, so SelectFoundKey reopens the last visited key.
             RegFind.LastPath = RegKey.GetValue("LastPath")
             RegFind.FoundTag = RegFind.LastPath
             If Not RegKey Is Nothing Then
@@ -767,7 +767,7 @@ Partial Public Class frmRegistry
                 RegKey = Nothing
             End If
             MyReg = Nothing
-            PreFind()
+            SelectFoundKey()
         Catch ex As Exception
             ErrLog("LoadPrevSettings", ex.Message)
         End Try

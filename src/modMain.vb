@@ -427,7 +427,7 @@ Module modMain
         frmRegistry.tvwReg.SelectedNode = frmRegistry.tvwReg.Nodes.Item(0)
         Dim node As TreeNode = frmRegistry.tvwReg.Nodes.Item(0)
         If frmFav Is Nothing = False Then frmFav.Hide()
-        Call frmRegistry.PreFind()
+        Call frmRegistry.SelectFoundKey()
         RegFind.isFind = False
     End Sub
 End Module
