@@ -11,7 +11,7 @@ Partial Public Class frmRegistry
     ''' </summary>
     Private Sub RemoveSubKey()
         Dim rReg As OpenNETCF.Win32.RegistryKey
-        Dim hTmp As String, hTmp2 As String
+        Dim HiveName As String, SubKey As String
         Dim oTxt As OpenNETCF.Win32.Registry
         Dim nNode As TreeNode
         Dim VNAMES() As String, SNAMES() As String
@@ -34,15 +34,15 @@ Partial Public Class frmRegistry
 
         oTxt = New OpenNETCF.Win32.Registry
         nNode = tvwReg.SelectedNode
-        hTmp = RegFind.HKey
-        hTmp2 = RegFind.SubKey
+        HiveName = RegFind.HKey
+        SubKey = RegFind.SubKey
 
         Try
             ' A hive string other than these three matches no case, so nothing is deleted and the
             ' tree is left as it is.
-            Select Case hTmp
+            Select Case HiveName
                 Case "HKCR"
-                    rReg = OpenNETCF.Win32.Registry.ClassesRoot.OpenSubKey(hTmp2)
+                    rReg = OpenNETCF.Win32.Registry.ClassesRoot.OpenSubKey(SubKey)
                     ' If the key cannot be opened, nothing is deleted and no error is shown.
                     If rReg IsNot Nothing Then
                         SNAMES = rReg.GetSubKeyNames
@@ -60,13 +60,13 @@ Partial Public Class frmRegistry
                         ' subkeys nor values uses DeleteSubKey and any other key uses
                         ' DeleteSubKeyTree.
                         If SNAMES.GetUpperBound(0) = -1 And VNAMES.GetUpperBound(0) = -1 Then
-                            OpenNETCF.Win32.Registry.ClassesRoot.DeleteSubKey(hTmp2)
+                            OpenNETCF.Win32.Registry.ClassesRoot.DeleteSubKey(SubKey)
                         Else
-                            OpenNETCF.Win32.Registry.ClassesRoot.DeleteSubKeyTree(hTmp2)
+                            OpenNETCF.Win32.Registry.ClassesRoot.DeleteSubKeyTree(SubKey)
                         End If
                     End If
                 Case "HKCU"
-                    rReg = OpenNETCF.Win32.Registry.CurrentUser.OpenSubKey(hTmp2)
+                    rReg = OpenNETCF.Win32.Registry.CurrentUser.OpenSubKey(SubKey)
                     If rReg IsNot Nothing Then
                         SNAMES = rReg.GetSubKeyNames
                         VNAMES = rReg.GetValueNames
@@ -78,13 +78,13 @@ Partial Public Class frmRegistry
 
                         Application.DoEvents()
                         If SNAMES.GetUpperBound(0) = -1 And VNAMES.GetUpperBound(0) = -1 Then
-                            OpenNETCF.Win32.Registry.CurrentUser.DeleteSubKey(hTmp2)
+                            OpenNETCF.Win32.Registry.CurrentUser.DeleteSubKey(SubKey)
                         Else
-                            OpenNETCF.Win32.Registry.CurrentUser.DeleteSubKeyTree(hTmp2)
+                            OpenNETCF.Win32.Registry.CurrentUser.DeleteSubKeyTree(SubKey)
                         End If
                     End If
                 Case "HKLM"
-                    rReg = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey(hTmp2)
+                    rReg = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey(SubKey)
                     If rReg IsNot Nothing Then
                         SNAMES = rReg.GetSubKeyNames
                         VNAMES = rReg.GetValueNames
@@ -96,9 +96,9 @@ Partial Public Class frmRegistry
 
                         Application.DoEvents()
                         If SNAMES.GetUpperBound(0) = -1 And VNAMES.GetUpperBound(0) = -1 Then
-                            OpenNETCF.Win32.Registry.LocalMachine.DeleteSubKey(hTmp2)
+                            OpenNETCF.Win32.Registry.LocalMachine.DeleteSubKey(SubKey)
                         Else
-                            OpenNETCF.Win32.Registry.LocalMachine.DeleteSubKeyTree(hTmp2)
+                            OpenNETCF.Win32.Registry.LocalMachine.DeleteSubKeyTree(SubKey)
                         End If
                     End If
             End Select

@@ -138,7 +138,7 @@ Partial Public Class frmRegistry
         Dim DwordValue As Integer
         Dim StrValue As String
         Dim ipos As Integer
-        Dim yn As String
+        Dim HexData As String
         Dim ValueKind As RegistryValueKind
         Dim MultiStrArray() As String, MultiStrValue As String
 
@@ -195,14 +195,14 @@ Partial Public Class frmRegistry
                 Select Case ValueKind
                     Case RegistryValueKind.Binary
                         b = oRegKey.GetValue(RegArray(i))
-                        yn = ByteArrayToString(b)
+                        HexData = ByteArrayToString(b)
                         ' A value named "Default", in any case, is written as the "@" default
                         ' entry. This happens only for binary, DWORD and string values.
                         If StrComp(RegArray(i), "Default", CompareMethod.Text) = 0 Then
-                            sw.WriteLine("@=" & DefaultBinary & yn)
+                            sw.WriteLine("@=" & DefaultBinary & HexData)
                         Else
                             ' Type 3 is binary.
-                            sw.WriteLine("""" & RegArray(i) & """=hex(3):" & yn)
+                            sw.WriteLine("""" & RegArray(i) & """=hex(3):" & HexData)
                         End If
 
                     Case RegistryValueKind.DWord
@@ -232,8 +232,8 @@ Partial Public Class frmRegistry
                             MultiStrValue = MultiStrValue & CStr(MultiStrArray(ipos)) & vbCrLf
                         Next
                         b = StringToByteArray(MultiStrValue)
-                        yn = ByteArrayToString(b)
-                        sw.WriteLine("""" & RegArray(i) & """=hex(7):" & yn)
+                        HexData = ByteArrayToString(b)
+                        sw.WriteLine("""" & RegArray(i) & """=hex(7):" & HexData)
 
                     ' Type 2 is the expandable string type. The text is written as hex rather
                     ' than quoted.
@@ -245,11 +245,11 @@ Partial Public Class frmRegistry
                         sw.WriteLine("""" & RegArray(i) & """=hex(2):" & StrValue)
 
                     Case RegistryValueKind.None
-                        yn = ""
-                        yn = Convert.ToString(oRegKey.GetValue(RegArray(i)))
-                        b = StringToByteArray(yn)
-                        yn = ByteArrayToString(b)
-                        sw.WriteLine("""" & RegArray(i) & """=U:""" & yn & """")
+                        HexData = ""
+                        HexData = Convert.ToString(oRegKey.GetValue(RegArray(i)))
+                        b = StringToByteArray(HexData)
+                        HexData = ByteArrayToString(b)
+                        sw.WriteLine("""" & RegArray(i) & """=U:""" & HexData & """")
                 End Select
             Next
 

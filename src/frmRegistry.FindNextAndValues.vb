@@ -265,7 +265,7 @@ Partial Public Class frmRegistry
         Dim StrData As String
         Dim Reg As New Registry
         Dim RegK As RegistryKey
-        Dim DateValue As Integer
+        Dim DWordValue As Integer
         Dim idx As Integer
 
         isCutDetail = False     ' IF USING COPY THEN RESET ANY CUT ETC
@@ -303,11 +303,11 @@ Partial Public Class frmRegistry
                     BData = CType(RegK.GetValue(RegTmpValue.Name), Byte())
                     StrData = ByteArrayToString(BData)
                 Case "DWORD"
-                    DateValue = CType(RegK.GetValue(RegTmpValue.Name), Integer)
-                    DateValue = CInt(Convert.ToString(RegK.GetValue(RegTmpValue.Name)))
+                    DWordValue = CType(RegK.GetValue(RegTmpValue.Name), Integer)
+                    DWordValue = CInt(Convert.ToString(RegK.GetValue(RegTmpValue.Name)))
                     ' STORED AS 8 HEX DIGITS SO PASTE CAN READ IT BACK WITH HEXTODEC. E.G. 255
                     ' GIVES "000000FF" AND -1 GIVES "FFFFFFFF".
-                    StrData = DateValue.ToString("X8")
+                    StrData = DWordValue.ToString("X8")
                 Case "EXPANDSTRING"
                     StrData = CType(RegK.GetValue(RegTmpValue.Name), String)
                 Case "MULTISTRING"

@@ -31,7 +31,7 @@ Partial Public Class frmRegistry
         Dim lngRecCount As Integer
         Dim lngRecPos As Integer
         Dim sInputBuffer As String
-        Dim arrValueNames() As String
+        Dim arrMultiString() As String
         Dim objToSave As RegistryKey
         Dim objRegistry As Registry
 
@@ -69,7 +69,7 @@ Partial Public Class frmRegistry
                     ' on with the next one.
                     Try
                         Dim tmpBase As String, tmpPath As String
-                        Dim sBuff As String, sSubKey As String
+                        Dim sBuff As String, sValueName As String
                         Select Case Mid(sInputBuffer, 1, 1)
                             Case "["
                                 ' In a key header such as "[HKLM\Software\X]", the root is the
@@ -146,7 +146,7 @@ Partial Public Class frmRegistry
                             Case "@"
                                 ' The unnamed default entry is written under the value name
                                 ' "Default".
-                                sSubKey = "Default"
+                                sValueName = "Default"
                                 sRegValue = "STRING"
 
                                 ' The two characters after the "@" must be ="; they open a string.
@@ -157,14 +157,14 @@ Partial Public Class frmRegistry
                                     ' gives "abc" without the closing quote.
                                     lngKeyPos = InStr(1, sInputBuffer, "=""", CompareMethod.Text)
                                     sInputBuffer = Mid(sInputBuffer, lngKeyPos + 2, sInputBuffer.Length - lngKeyPos - 2)
-                                    objToSave.SetValue(sSubKey, sInputBuffer)
+                                    objToSave.SetValue(sValueName, sInputBuffer)
                                 End If
 
                             Case """"
 
                                 ' The value name is the text between the first two quotes. For
                                 ' "Name"=..., InStr(2) finds 6, giving Mid(s, 2, 4) = "Name".
-                                sSubKey = Mid(sInputBuffer, 2, InStr(2, sInputBuffer, """", CompareMethod.Text) - 2)
+                                sValueName = Mid(sInputBuffer, 2, InStr(2, sInputBuffer, """", CompareMethod.Text) - 2)
 
                                 ' The three characters starting at the name's closing quote decide
                                 ' the type: "=" means a plain string. The longer 8 and 9 character
@@ -176,7 +176,7 @@ Partial Public Class frmRegistry
                                     ' For "Name"="val" (12 characters), lngKeyPos is 6, so Mid(s,
                                     ' 9, 3) gives "val" without the closing quote.
                                     sInputBuffer = Mid(sInputBuffer, lngKeyPos + 3, sInputBuffer.Length - lngKeyPos - 3)
-                                    objToSave.SetValue(sSubKey, sInputBuffer)
+                                    objToSave.SetValue(sValueName, sInputBuffer)
 
                                 Else
                                     sBuff = Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 8)
@@ -187,7 +187,7 @@ Partial Public Class frmRegistry
                                         ' so Mid(s, 11, 8) takes exactly the eight hex digits.
                                         sInputBuffer = Mid(sInputBuffer, lngKeyPos + 8, sInputBuffer.Length - lngKeyPos - 7)
 
-                                        objToSave.SetValue(sSubKey, HexToDec(sInputBuffer), RegistryValueKind.DWord)
+                                        objToSave.SetValue(sValueName, HexToDec(sInputBuffer), RegistryValueKind.DWord)
                                     Else
                                         sBuff = Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 9)
 
@@ -198,15 +198,15 @@ Partial Public Class frmRegistry
                                             ' the length is exactly the rest of the line.
                                             sInputBuffer = Mid(sInputBuffer, lngKeyPos + 9, sInputBuffer.Length - lngKeyPos - 8)
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
-                                            objToSave.SetValue(sSubKey, bytBinaryValue, RegistryValueKind.Binary)
+                                            objToSave.SetValue(sValueName, bytBinaryValue, RegistryValueKind.Binary)
 
                                         ElseIf StrComp(sBuff, """=hex(7):", CompareMethod.Text) = 0 Then
                                             'Multi String
                                             lngKeyPos = InStr(2, sInputBuffer, """=hex(7):", CompareMethod.Text)
                                             sInputBuffer = Mid(sInputBuffer, lngKeyPos + 9, sInputBuffer.Length - lngKeyPos - 8)
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
-                                            arrValueNames = SimpleByteArrayToMS(bytBinaryValue)
-                                            objToSave.SetValue(sSubKey, arrValueNames, RegistryValueKind.MultiString)
+                                            arrMultiString = SimpleByteArrayToMS(bytBinaryValue)
+                                            objToSave.SetValue(sValueName, arrMultiString, RegistryValueKind.MultiString)
 
                                         ElseIf StrComp(sBuff, """=hex(2):", CompareMethod.Text) = 0 Then
                                             lngKeyPos = InStr(2, sInputBuffer, """=hex(2):", CompareMethod.Text)
@@ -216,7 +216,7 @@ Partial Public Class frmRegistry
                                             ' file's closing quote) is dropped.
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
                                             sInputBuffer = System.Text.Encoding.Unicode.GetString(bytBinaryValue)
-                                            objToSave.SetValue(sSubKey, sInputBuffer, RegistryValueKind.ExpandString)
+                                            objToSave.SetValue(sValueName, sInputBuffer, RegistryValueKind.ExpandString)
 
                                         ElseIf StrComp(Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 4), """=U:", CompareMethod.Text) = 0 Then
                                             'String
@@ -227,7 +227,7 @@ Partial Public Class frmRegistry
                                             sInputBuffer = Mid(sInputBuffer, lngKeyPos + 5, sInputBuffer.Length - lngKeyPos - 4)
                                             bytBinaryValue = SimpleStringToByteArray(sInputBuffer)
                                             sInputBuffer = System.Text.Encoding.Unicode.GetString(bytBinaryValue)
-                                            objToSave.SetValue(sSubKey, sInputBuffer, RegistryValueKind.Unknown)
+                                            objToSave.SetValue(sValueName, sInputBuffer, RegistryValueKind.Unknown)
                                         End If
                                     End If
                                 End If

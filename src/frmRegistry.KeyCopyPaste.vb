@@ -346,29 +346,29 @@ Partial Public Class frmRegistry
         End If
 
         'read registry key
-        Dim cdata As String
+        Dim KindName As String
         Dim FoundName() As String
         Dim FoundTree() As String
         Dim cName As String
 
         FoundName = mRegKey.GetValueNames()
         For i As Integer = 0 To FoundName.GetUpperBound(0)
-            cdata = mRegKey.GetValueKind(FoundName(i).ToString).ToString.ToUpper
-            If cdata = "BINARY" Then
+            KindName = mRegKey.GetValueKind(FoundName(i).ToString).ToString.ToUpper
+            If KindName = "BINARY" Then
                 BinData = mRegKey.GetValue(FoundName.GetValue(i))
                 StringData = ByteArrayToString(BinData)
                 cName = (FoundName.GetValue(i) & "%%%" & StringData & "%%%BINARY")
                 NodeX.Nodes.Add(cName)
-            ElseIf cdata = "DWORD" Then
+            ElseIf KindName = "DWORD" Then
                 DWordData = mRegKey.GetValue(FoundName.GetValue(i))
                 DWordData = Convert.ToString(mRegKey.GetValue(FoundName.GetValue(i)))
                 cName = (FoundName.GetValue(i) & "%%%" & DWordData.ToString("X8") & "%%%DWORD")
                 NodeX.Nodes.Add(cName)
-            ElseIf cdata = "EXPANDSTRING" Then
+            ElseIf KindName = "EXPANDSTRING" Then
                 StringData = mRegKey.GetValue(FoundName.GetValue(i))
                 cName = (FoundName.GetValue(i) & "%%%" & StringData & "%%%EXPANDSTRING")
                 NodeX.Nodes.Add(cName)
-            ElseIf cdata = "MULTISTRING" Then
+            ElseIf KindName = "MULTISTRING" Then
                 ' Each entry is followed by a new line, then the text goes through
                 ' StringToByteArray and ByteArrayToString. PasteTree reads it back with
                 ' SimpleStringToByteArray and SimpleByteArrayToMS.
@@ -381,11 +381,11 @@ Partial Public Class frmRegistry
                 StringData = ByteArrayToString(BinData)
                 cName = (FoundName.GetValue(i) & "%%%" & StringData & "%%%MULTISTRING")
                 NodeX.Nodes.Add(cName)
-            ElseIf cdata = "STRING" Then
+            ElseIf KindName = "STRING" Then
                 StringData = mRegKey.GetValue(FoundName.GetValue(i))
                 cName = (FoundName.GetValue(i) & "%%%" & StringData & "%%%STRING")
                 NodeX.Nodes.Add(cName)
-            ElseIf cdata = "UNKNOWN" Then
+            ElseIf KindName = "UNKNOWN" Then
                 StringData = mRegKey.GetValue(FoundName.GetValue(i))
                 cName = (FoundName.GetValue(i) & "%%%" & StringData & "%%%UNKNOWN")
                 NodeX.Nodes.Add(cName)

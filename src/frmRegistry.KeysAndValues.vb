@@ -250,11 +250,11 @@ Partial Public Class frmRegistry
                 ' Column layout is name, then data in SubItems(1), then type in SubItems(2);
                 ' EditDetails reads the data and type back from those positions.
                 Dim SubI As ListViewItem.ListViewSubItem = New ListViewItem.ListViewSubItem
-                Dim Name As ListViewItem.ListViewSubItem = New ListViewItem.ListViewSubItem
+                Dim TypeSubI As ListViewItem.ListViewSubItem = New ListViewItem.ListViewSubItem
 
                 item = New ListViewItem(valueNames(index))
                 kind = key.GetValueKind(valueNames(index))
-                Name.Text = kind.ToString
+                TypeSubI.Text = kind.ToString
                 Select Case kind
                     Case RegistryValueKind.Binary
                         Dim ByteData() As Byte = CType(key.GetValue(valueNames(index)), Byte())
@@ -263,10 +263,10 @@ Partial Public Class frmRegistry
                         SubI.Text = sdata
                         item.ImageIndex = 4
                     Case RegistryValueKind.DWord
-                        Dim num1 As Integer = CInt(key.GetValue(valueNames(index)))
+                        Dim DWordValue As Integer = CInt(key.GetValue(valueNames(index)))
                         ' Shows the decimal and the 8-digit hex forms, e.g. 255 gives "255
                         ' (0X000000FF)" and -1 gives "-1 (0XFFFFFFFF)".
-                        SubI.Text = Convert.ToString(num1) + " (0X" + num1.ToString("X8") + ")"
+                        SubI.Text = Convert.ToString(DWordValue) + " (0X" + DWordValue.ToString("X8") + ")"
                         item.ImageIndex = 6
                     Case RegistryValueKind.String
                         Dim ston As String = CStr(key.GetValue(valueNames(index)))
@@ -291,9 +291,9 @@ Partial Public Class frmRegistry
                         item.ImageIndex = 9
                 End Select
 
-                Name.Text = CType(key.GetValueKind(valueNames(index)).ToString, String)
+                TypeSubI.Text = CType(key.GetValueKind(valueNames(index)).ToString, String)
                 item.SubItems.Add(SubI)
-                item.SubItems.Add(Name)
+                item.SubItems.Add(TypeSubI)
                 lvwReg.Items.Add(item)
             Next index
         End If
@@ -400,10 +400,10 @@ Partial Public Class frmRegistry
 
     End Sub
 
-    Private Function GetRegType(ByVal Msg As String) As RegistryValueKind
+    Private Function GetRegType(ByVal KindName As String) As RegistryValueKind
         Dim returnValue As RegistryValueKind
 
-        Select Case Msg.ToUpper
+        Select Case KindName.ToUpper
             Case "DWORD"
                 returnValue = RegistryValueKind.DWord
             Case "EXPANDSTRING"
