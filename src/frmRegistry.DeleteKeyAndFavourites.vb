@@ -161,7 +161,7 @@ Partial Public Class frmRegistry
                 Exit For
             End If
             nItem = New MenuItem
-            nItem.Text = VNames(i).ToString
+            nItem.Text = VNames(i)
             mnuFav.MenuItems.Add(nItem)
         Next
 

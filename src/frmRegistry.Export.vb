@@ -208,7 +208,7 @@ Partial Public Class frmRegistry
                     Case RegistryValueKind.DWord
                         ' X8 gives eight hex digits in two's complement: 255 becomes 000000FF
                         ' and -1 becomes FFFFFFFF.
-                        DwordValue = Convert.ToString(oRegKey.GetValue(RegArray(i)))
+                        DwordValue = oRegKey.GetValue(RegArray(i))
                         If StrComp(RegArray(i), "Default", CompareMethod.Text) = 0 Then
                             sw.WriteLine("@=dword:" & DwordValue.ToString("X8"))
                         Else
@@ -229,7 +229,7 @@ Partial Public Class frmRegistry
                         ' Each element is followed by CRLF, so {"a","b"} becomes "a" CRLF "b"
                         ' CRLF before it is hex-encoded under type 7, the multi-string type.
                         For ipos = 0 To MultiStrArray.GetUpperBound(0)
-                            MultiStrValue = MultiStrValue & CStr(MultiStrArray(ipos)) & vbCrLf
+                            MultiStrValue = MultiStrValue & MultiStrArray(ipos) & vbCrLf
                         Next
                         b = StringToByteArray(MultiStrValue)
                         HexData = ByteArrayToString(b)
@@ -245,7 +245,6 @@ Partial Public Class frmRegistry
                         sw.WriteLine("""" & RegArray(i) & """=hex(2):" & StrValue)
 
                     Case RegistryValueKind.None
-                        HexData = ""
                         HexData = Convert.ToString(oRegKey.GetValue(RegArray(i)))
                         b = StringToByteArray(HexData)
                         HexData = ByteArrayToString(b)

@@ -304,7 +304,6 @@ Partial Public Class frmRegistry
                     StrData = ByteArrayToString(BData)
                 Case "DWORD"
                     DWordValue = CType(RegK.GetValue(RegTmpValue.Name), Integer)
-                    DWordValue = CInt(Convert.ToString(RegK.GetValue(RegTmpValue.Name)))
                     ' STORED AS 8 HEX DIGITS SO PASTE CAN READ IT BACK WITH HEXTODEC. E.G. 255
                     ' GIVES "000000FF" AND -1 GIVES "FFFFFFFF".
                     StrData = DWordValue.ToString("X8")
@@ -317,7 +316,7 @@ Partial Public Class frmRegistry
                         ' EVERY STRING, INCLUDING THE LAST, GETS A TRAILING CRLF. E.G. {"A","B"}
                         ' GIVES "A" & CRLF & "B" & CRLF. THE RESULT IS THEN PUT THROUGH THE SAME
                         ' BYTEARRAYTOSTRING FORM AS BINARY DATA.
-                        StrData = StrData & Convert.ToString(SMSData(idx)) & vbCrLf
+                        StrData = StrData & SMSData(idx) & vbCrLf
                     Next idx
                     BData = StringToByteArray(StrData)
                     StrData = ByteArrayToString(BData)

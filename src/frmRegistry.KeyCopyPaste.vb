@@ -353,7 +353,7 @@ Partial Public Class frmRegistry
 
         FoundName = mRegKey.GetValueNames()
         For i As Integer = 0 To FoundName.GetUpperBound(0)
-            KindName = mRegKey.GetValueKind(FoundName(i).ToString).ToString.ToUpper
+            KindName = mRegKey.GetValueKind(FoundName(i)).ToString.ToUpper
             If KindName = "BINARY" Then
                 BinData = mRegKey.GetValue(FoundName.GetValue(i))
                 StringData = ByteArrayToString(BinData)
@@ -361,7 +361,6 @@ Partial Public Class frmRegistry
                 NodeX.Nodes.Add(cName)
             ElseIf KindName = "DWORD" Then
                 DWordData = mRegKey.GetValue(FoundName.GetValue(i))
-                DWordData = Convert.ToString(mRegKey.GetValue(FoundName.GetValue(i)))
                 cName = (FoundName.GetValue(i) & "%%%" & DWordData.ToString("X8") & "%%%DWORD")
                 NodeX.Nodes.Add(cName)
             ElseIf KindName = "EXPANDSTRING" Then
@@ -375,7 +374,7 @@ Partial Public Class frmRegistry
                 MultiString = CType(mRegKey.GetValue(FoundName.GetValue(i)), String())
                 StringData = ""
                 For x = 0 To MultiString.GetUpperBound(0)
-                    StringData = StringData & Convert.ToString(MultiString(x)) & vbNewLine
+                    StringData = StringData & MultiString(x) & vbNewLine
                 Next
                 BinData = StringToByteArray(StringData)
                 StringData = ByteArrayToString(BinData)

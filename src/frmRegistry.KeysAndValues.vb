@@ -54,7 +54,7 @@ Partial Public Class frmRegistry
                     subKeys = Registry.ClassesRoot.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         ' The placeholder lets the child show as expandable before its subkeys are
                         ' read.
@@ -65,7 +65,7 @@ Partial Public Class frmRegistry
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -78,7 +78,7 @@ Partial Public Class frmRegistry
                     subKeys = Registry.CurrentUser.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -87,7 +87,7 @@ Partial Public Class frmRegistry
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -99,7 +99,7 @@ Partial Public Class frmRegistry
                     subKeys = Registry.LocalMachine.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -108,7 +108,7 @@ Partial Public Class frmRegistry
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -120,7 +120,7 @@ Partial Public Class frmRegistry
                     subKeys = Registry.Users.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -129,7 +129,7 @@ Partial Public Class frmRegistry
                     subKeys = key.GetSubKeyNames
                     For counter = 0 To subKeys.GetUpperBound(0)
                         SubNode = Node.Nodes.Add(subKeys(counter))
-                        SubNode.Tag = CStr((CStr(Node.Tag) & "\") & subKeys(counter))
+                        SubNode.Tag = CStr(Node.Tag) & "\" & subKeys(counter)
                         SubNode.ImageIndex = 2
                         AddDummyNode(SubNode)
                     Next
@@ -258,7 +258,6 @@ Partial Public Class frmRegistry
                 Select Case kind
                     Case RegistryValueKind.Binary
                         Dim ByteData() As Byte = CType(key.GetValue(valueNames(index)), Byte())
-                        sdata = System.Text.Encoding.Unicode.GetString(ByteData, 0, ByteData.Length)
                         sdata = ByteArrayToString(ByteData)
                         SubI.Text = sdata
                         item.ImageIndex = 4
@@ -269,29 +268,25 @@ Partial Public Class frmRegistry
                         SubI.Text = Convert.ToString(DWordValue) + " (0X" + DWordValue.ToString("X8") + ")"
                         item.ImageIndex = 6
                     Case RegistryValueKind.String
-                        Dim ston As String = CStr(key.GetValue(valueNames(index)))
                         item.ImageIndex = 5
-                        SubI.Text = Convert.ToString(CType(ston, String))
+                        SubI.Text = CStr(key.GetValue(valueNames(index)))
                     Case RegistryValueKind.MultiString
                         Dim mstring() As String = CType(key.GetValue(valueNames(index)), String())
                         For subindex = 0 To mstring.GetUpperBound(0)
                             ' Each entry is followed by vbCrLf, so {"a", "b"} shows as "a", CRLF,
                             ' "b", CRLF.
-                            sdata = sdata & Convert.ToString(CType(mstring(subindex), String)) + vbCrLf
+                            sdata = sdata & mstring(subindex) + vbCrLf
                         Next
                         SubI.Text = sdata
                         item.ImageIndex = 7
                     Case RegistryValueKind.ExpandString
-                        Dim exString As String = CStr(key.GetValue(valueNames(index)))
-                        SubI.Text = Convert.ToString(CType(exString, String))
+                        SubI.Text = CStr(key.GetValue(valueNames(index)))
                         item.ImageIndex = 8
                     Case RegistryValueKind.Unknown
-                        sdata = Convert.ToString(key.GetValue(valueNames(index)))
-                        SubI.Text = Convert.ToString(CType(sdata, String))
+                        SubI.Text = Convert.ToString(key.GetValue(valueNames(index)))
                         item.ImageIndex = 9
                 End Select
 
-                TypeSubI.Text = CType(key.GetValueKind(valueNames(index)).ToString, String)
                 item.SubItems.Add(SubI)
                 item.SubItems.Add(TypeSubI)
                 lvwReg.Items.Add(item)
@@ -386,11 +381,11 @@ Partial Public Class frmRegistry
             modMain.frmRegEdit = New frmRegEdit
         End If
 
-        modMain.frmRegEdit.ValueName = CStr(lvwReg.FocusedItem.Text)
-        modMain.frmRegEdit.ValueData = CStr(lvwReg.FocusedItem.SubItems(1).Text)
+        modMain.frmRegEdit.ValueName = lvwReg.FocusedItem.Text
+        modMain.frmRegEdit.ValueData = lvwReg.FocusedItem.SubItems(1).Text
         ' GetRegType parses the type column text back into a kind, so the text written in
         ' LoadKeyDetails must stay the enum name (for example "DWord" or "MultiString").
-        modMain.frmRegEdit.ValueType = GetRegType(CStr(lvwReg.FocusedItem.SubItems(2).Text))
+        modMain.frmRegEdit.ValueType = GetRegType(lvwReg.FocusedItem.SubItems(2).Text)
         modMain.frmRegEdit.KeyName = tvwReg.SelectedNode.Text
         modMain.frmRegEdit.RegPath = CStr(tvwReg.SelectedNode.Tag)
 
@@ -604,13 +599,13 @@ Partial Public Class frmRegistry
         If StrComp(RegFind.HKey, Mid(RegFind.SubKey, 2), CompareMethod.Text) = 0 Then RegFind.SubKey = ""
         Select Case RegFind.HKey
             Case "HKCR"
-                hivekey = Registry.ClassesRoot.OpenSubKey((RegFind.SubKey), True)
+                hivekey = Registry.ClassesRoot.OpenSubKey(RegFind.SubKey, True)
             Case "HKCU"
-                hivekey = Registry.CurrentUser.OpenSubKey((RegFind.SubKey), True)
+                hivekey = Registry.CurrentUser.OpenSubKey(RegFind.SubKey, True)
             Case "HKLM"
-                hivekey = Registry.LocalMachine.OpenSubKey((RegFind.SubKey), True)
+                hivekey = Registry.LocalMachine.OpenSubKey(RegFind.SubKey, True)
             Case "HKU"
-                hivekey = Registry.Users.OpenSubKey((RegFind.SubKey), True)
+                hivekey = Registry.Users.OpenSubKey(RegFind.SubKey, True)
 
         End Select
         If hivekey IsNot Nothing Then
