@@ -12,7 +12,6 @@ Partial Public Class frmRegistry
     Private Sub RemoveSubKey()
         Dim rReg As OpenNETCF.Win32.RegistryKey
         Dim HiveName As String, SubKey As String
-        Dim oTxt As OpenNETCF.Win32.Registry
         Dim nNode As TreeNode
         Dim VNAMES() As String, SNAMES() As String
 
@@ -32,7 +31,6 @@ Partial Public Class frmRegistry
 
         If MsgBox("Are you sure you want to delete all SUBKEYS on selected key?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation) = MsgBoxResult.No Then Exit Sub
 
-        oTxt = New OpenNETCF.Win32.Registry
         nNode = tvwReg.SelectedNode
         HiveName = RegFind.HKey
         SubKey = RegFind.SubKey
@@ -52,8 +50,6 @@ Partial Public Class frmRegistry
                         rReg.Close()
                         rReg.Dispose()
                         rReg = Nothing
-                        oTxt = Nothing
-                        oTxt = New OpenNETCF.Win32.Registry
 
                         Application.DoEvents()
                         ' GetUpperBound(0) is -1 only for an empty array, so a key with neither
@@ -73,8 +69,6 @@ Partial Public Class frmRegistry
                         rReg.Close()
                         rReg.Dispose()
                         rReg = Nothing
-                        oTxt = Nothing
-                        oTxt = New OpenNETCF.Win32.Registry
 
                         Application.DoEvents()
                         If SNAMES.GetUpperBound(0) = -1 And VNAMES.GetUpperBound(0) = -1 Then
@@ -91,8 +85,6 @@ Partial Public Class frmRegistry
                         rReg.Close()
                         rReg.Dispose()
                         rReg = Nothing
-                        oTxt = Nothing
-                        oTxt = New OpenNETCF.Win32.Registry
 
                         Application.DoEvents()
                         If SNAMES.GetUpperBound(0) = -1 And VNAMES.GetUpperBound(0) = -1 Then
@@ -123,7 +115,6 @@ Partial Public Class frmRegistry
                 rReg = Nothing
             End If
 
-            oTxt = Nothing
         Catch ex As Exception
             ErrLog("RemoveKey", ex.Message)
             MsgBox(ex.Message)
@@ -138,7 +129,6 @@ Partial Public Class frmRegistry
         Dim i As Integer
         Dim nItem As MenuItem
         Dim VNames() As String
-        Dim MyReg As New OpenNETCF.Win32.Registry
         Dim tmpReg As OpenNETCF.Win32.RegistryKey
 
         tmpReg = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\QuavoVex\RegistryEditor\Favourites", True)
@@ -176,7 +166,6 @@ Partial Public Class frmRegistry
             tmpReg.Dispose()
             tmpReg = Nothing
         End If
-        MyReg = Nothing
     End Sub
 
     Private Sub MenuClickHandler(ByVal sender As Object, ByVal e As EventArgs)

@@ -142,7 +142,6 @@ Partial Public Class frmRegistry
         Dim ValueKind As RegistryValueKind
         Dim MultiStrArray() As String, MultiStrValue As String
 
-        Dim oReg As New OpenNETCF.Win32.Registry
         Dim oRegKey As RegistryKey
         Dim RegArray() As String
 
@@ -279,7 +278,6 @@ Partial Public Class frmRegistry
             oRegKey.Dispose()
             oRegKey = Nothing
         End If
-        oReg = Nothing
     End Sub
 
     ''' <summary>
@@ -299,8 +297,6 @@ Partial Public Class frmRegistry
         'current Registry key object that has just been located
 
 
-        Dim oReg As New OpenNETCF.Win32.Registry
-        Dim oNewReg As OpenNETCF.Win32.Registry
         Dim oRegKey As RegistryKey
         Dim oRegKeyNew As RegistryKey
         Dim RegArray() As String
@@ -311,21 +307,15 @@ Partial Public Class frmRegistry
                     If StrComp("HKCR", Mid(SubKey, 2), CompareMethod.Text) = 0 Then
                         oRegKey = Registry.ClassesRoot.OpenSubKey("")
                         SubKey = ""
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.ClassesRoot.CreateSubKey(NewSubKey)
                     Else
                         oRegKey = Registry.ClassesRoot.OpenSubKey(SubKey)
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.ClassesRoot.CreateSubKey(NewSubKey)
                     End If
                 Case "HKCU"
                     If StrComp("HKCU", Mid(SubKey, 2), CompareMethod.Text) = 0 Then
                         oRegKey = Registry.CurrentUser.OpenSubKey("")
                         SubKey = ""
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.CurrentUser.CreateSubKey(NewSubKey)
                     Else
                         oRegKey = Registry.CurrentUser.OpenSubKey(SubKey)
@@ -335,26 +325,18 @@ Partial Public Class frmRegistry
                     If StrComp("HKLM", Mid(SubKey, 2), CompareMethod.Text) = 0 Then
                         oRegKey = Registry.LocalMachine.OpenSubKey("")
                         SubKey = ""
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.LocalMachine.CreateSubKey(NewSubKey)
                     Else
                         oRegKey = Registry.LocalMachine.OpenSubKey(SubKey)
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.LocalMachine.CreateSubKey(NewSubKey)
                     End If
                 Case "HKU"
                     If StrComp("HKU", Mid(SubKey, 2), CompareMethod.Text) = 0 Then
                         oRegKey = Registry.Users.OpenSubKey("")
                         SubKey = ""
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.Users.CreateSubKey(NewSubKey)
                     Else
                         oRegKey = Registry.Users.OpenSubKey(SubKey)
-                        oReg = Nothing
-                        oNewReg = New OpenNETCF.Win32.Registry
                         oRegKeyNew = Registry.Users.CreateSubKey(NewSubKey)
                     End If
             End Select
@@ -396,8 +378,6 @@ Partial Public Class frmRegistry
             oRegKey.Dispose()
             oRegKey = Nothing
         End If
-        oReg = Nothing
-        oNewReg = Nothing
     End Function
 
     Private Sub mnuToolAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuToolAbout.Click

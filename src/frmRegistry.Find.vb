@@ -26,13 +26,10 @@ Partial Public Class frmRegistry
     ''' HKCU and HKLM in that order.
     ''' </summary>
     Private Function StartFind(ByVal HKey As String, ByVal SubKey As String) As Boolean
-        Dim reg As Registry
         Dim rkey As RegistryKey
         Dim values() As String
         Dim subkeys() As String
         Dim x As Integer
-
-        reg = New Registry
 
         ' HKey is compared exactly as written, so a name such as "hklm" matches no case, rkey
         ' stays Nothing and the call returns False.
@@ -632,7 +629,6 @@ Partial Public Class frmRegistry
             rkey.Dispose()
             rkey = Nothing
         End If
-        reg = Nothing
         ' The result follows Pause, so a match found deeper in the tree still reports True to the
         ' caller.
         If RegFind.Pause Then
@@ -649,7 +645,6 @@ FoundOne:
             rkey.Dispose()
             rkey = Nothing
         End If
-        reg = Nothing
         ' PauseFind is called only when Pause is not already set. The calling frames check
         ' RegFind.Pause after each nested call and stop their loops once it is set, so they unwind
         ' without passing through FoundOne.

@@ -263,7 +263,6 @@ Partial Public Class frmRegistry
         Dim BData() As Byte
         Dim SMSData() As String
         Dim StrData As String
-        Dim Reg As New Registry
         Dim RegK As RegistryKey
         Dim DWordValue As Integer
         Dim idx As Integer
@@ -328,7 +327,6 @@ Partial Public Class frmRegistry
             RegTmpValue.Data = StrData
             RegK.Close()
             RegK.Dispose()
-            Reg = Nothing
         End If
 
     End Sub
@@ -357,7 +355,6 @@ Partial Public Class frmRegistry
     Private Sub DeleteDetail(ByVal Keys As String, ByVal Name As String)
         Dim StrKeys As String
         Dim SubKey As String
-        Dim Reg As Registry
         Dim RegK As RegistryKey
 
         If PopupDemoMessage(False) Then
@@ -369,7 +366,6 @@ Partial Public Class frmRegistry
         If Keys = "" Then Exit Sub
         StrKeys = TrimHKey(Keys)
         SubKey = GetSubKey(Keys)
-        Reg = New Registry
         Try
             Select Case StrKeys
                 Case "HKCR"
@@ -398,7 +394,6 @@ Partial Public Class frmRegistry
                 RegK.Dispose()
                 RegK = Nothing
             End If
-            Reg = Nothing
         Catch ex As WinAPIException
             If Not RegK Is Nothing Then RegK.Close()
             ErrLog("DeleteDetail", ex.Message)
@@ -436,7 +431,6 @@ Partial Public Class frmRegistry
 
     Private Sub PasteDetail()
         Dim RegK As RegistryKey
-        Dim Reg As Registry
         Dim BData() As Byte
         Dim val As String
         Dim idx As Integer
@@ -451,7 +445,6 @@ Partial Public Class frmRegistry
             Exit Sub
         End If
 
-        Reg = New Registry
         ' THE PASTE TARGET IS THE KEY NAMED BY REGFIND.HKEY AND SUBKEY. ANY OTHER HKEY LEAVES REGK
         ' AS NOTHING AND NO VALUE IS WRITTEN.
         Select Case RegFind.HKey
@@ -518,7 +511,6 @@ Partial Public Class frmRegistry
             RegK.Dispose()
             RegK = Nothing
         End If
-        Reg = Nothing
 
         ' THE SOURCE IS DELETED ONLY AFTER THE TARGET HANDLE IS CLOSED. IF THE USER DECLINED THE
         ' REPLACE PROMPT WE NEVER GET HERE, SO THE SOURCE IS KEPT AND THE CUT STAYS PENDING.
@@ -540,12 +532,10 @@ Partial Public Class frmRegistry
     ''' A FOCUSED LIST ITEM.
     ''' </summary>
     Private Sub DeletePreviousCopiedDetail()
-        Dim Reg As Registry
         Dim RegK As RegistryKey
 
         If lvwReg.FocusedItem Is Nothing Then Exit Sub
 
-        Reg = New Registry
         Try
             Select Case RegFind.HKey
                 Case "HKCR"
@@ -574,7 +564,6 @@ Partial Public Class frmRegistry
                 RegK.Dispose()
                 RegK = Nothing
             End If
-            Reg = Nothing
         Catch ex As WinAPIException
             ErrLog("DeleteDetail", ex.Message)
             MsgBox("Error deleting value.")
@@ -583,7 +572,6 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub RenameDataName()
-        Dim Reg As Registry
         Dim RegK As RegistryKey
         Dim val As String
         Dim idx As Integer
@@ -607,7 +595,6 @@ Partial Public Class frmRegistry
         modMain.frmEdit.ShowDialog()
 
         ' WHEN WRITING VALUE WE DELETE THE VALUE WITH THE OLD NAME
-        Reg = New Registry
 
 
         ' THEN WE ADD THE NEW VALUE (DATA IS STILL STORE IN REGTMPVALUE)
@@ -658,8 +645,6 @@ Partial Public Class frmRegistry
             RegK.Dispose()
             RegK = Nothing
         End If
-
-        Reg = Nothing
 
         ' RENAME REUSES THE COPY BUFFER, SO ANY EARLIER COPY IS LOST HERE. THE EMPTY NAME MAKES A
         ' LATER PASTE WRITE NOTHING.

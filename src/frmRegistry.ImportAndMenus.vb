@@ -27,13 +27,9 @@ Partial Public Class frmRegistry
         Dim sFilename As String
         Dim bytBinaryValue() As Byte
         Dim lngKeyPos As Long
-        Dim sRegValue As String
-        Dim lngRecCount As Integer
-        Dim lngRecPos As Integer
         Dim sInputBuffer As String
         Dim arrMultiString() As String
         Dim objToSave As RegistryKey
-        Dim objRegistry As Registry
 
         ' With no file name the user picks one. A name passed in must be confirmed first, and No
         ' leaves without importing or reloading.
@@ -60,7 +56,6 @@ Partial Public Class frmRegistry
             Dim srFile As New StreamReader(sFilename)
 
             sInputBuffer = srFile.ReadLine
-            lngRecPos = -1
             Do While Not sInputBuffer Is Nothing
                 ' Each physical line is parsed on its own. Blank lines are skipped, and lines
                 ' starting with anything but "[", "@" or a quote match no Case and are ignored.
@@ -147,7 +142,6 @@ Partial Public Class frmRegistry
                                 ' The unnamed default entry is written under the value name
                                 ' "Default".
                                 sValueName = "Default"
-                                sRegValue = "STRING"
 
                                 ' The two characters after the "@" must be ="; they open a string.
                                 sBuff = Mid(sInputBuffer, 2, 2)
@@ -181,7 +175,6 @@ Partial Public Class frmRegistry
                                 Else
                                     sBuff = Mid(sInputBuffer, InStr(2, sInputBuffer, """", CompareMethod.Text), 8)
                                     If StrComp(sBuff, """=dword:", CompareMethod.Text) = 0 Then
-                                        sRegValue = "DWORD"
                                         lngKeyPos = InStr(2, sInputBuffer, """=dword:", CompareMethod.Text)
                                         ' For "N"=dword:0000001a (18 characters), lngKeyPos is 3,
                                         ' so Mid(s, 11, 8) takes exactly the eight hex digits.
@@ -248,7 +241,6 @@ Partial Public Class frmRegistry
             objToSave.Dispose()
             objToSave = Nothing
         End If
-        objRegistry = Nothing
         Cursor.Current = Cursors.Default
 
         ' The key details are reloaded even when the dialog was cancelled.

@@ -101,8 +101,6 @@ Partial Public Class frmRegistry
                 TempRegKey = Nothing
             End If
 
-            oReg = Nothing
-
             If RetVal = True Then
                 MsgBox("Same key name found in selected registry key." & vbNewLine & _
                        "Rename failed.", MsgBoxStyle.Exclamation)
@@ -115,7 +113,6 @@ Partial Public Class frmRegistry
                 If RetVal = True Then
                     'check to see if oldkey has values or subkey
                     'if yes then use DeleteSubKeyTree else use DeleteSubKey
-                    oReg = New OpenNETCF.Win32.Registry
                     ' The old key's handle is closed before deleting, so no handle to it is held
                     ' during the delete. DeleteSubKey is used when the key has neither subkeys nor
                     ' values (both upper bounds are -1), and DeleteSubKeyTree otherwise.
@@ -128,8 +125,6 @@ Partial Public Class frmRegistry
                             TempRegKey.Close()
                             TempRegKey.Dispose()
                             TempRegKey = Nothing
-                            oReg = Nothing
-                            oReg = New OpenNETCF.Win32.Registry
                             Application.DoEvents()
                             'delete current old key
                             If (FoundTree.GetUpperBound(0) = -1 And FoundValue.GetUpperBound(0) = -1) Then
@@ -146,8 +141,6 @@ Partial Public Class frmRegistry
                             TempRegKey.Close()
                             TempRegKey.Dispose()
                             TempRegKey = Nothing
-                            oReg = Nothing
-                            oReg = New OpenNETCF.Win32.Registry
                             Application.DoEvents()
                             'delete current old key
                             If (FoundTree.GetUpperBound(0) = -1 And FoundValue.GetUpperBound(0) = -1) Then
@@ -164,8 +157,6 @@ Partial Public Class frmRegistry
                             TempRegKey.Close()
                             TempRegKey.Dispose()
                             TempRegKey = Nothing
-                            oReg = Nothing
-                            oReg = New OpenNETCF.Win32.Registry
                             Application.DoEvents()
                             'delete current old key
                             If (FoundTree.GetUpperBound(0) = -1 And FoundValue.GetUpperBound(0) = -1) Then
@@ -193,7 +184,6 @@ Partial Public Class frmRegistry
                     TempRegKey.Dispose()
                     TempRegKey = Nothing
                 End If
-                oReg = Nothing
             End If
         End With
     End Sub
@@ -400,7 +390,6 @@ Partial Public Class frmRegistry
             mRegKey.Dispose()
             mRegKey = Nothing
         End If
-        oReg = Nothing
 
         For x = 0 To FoundTree.GetUpperBound(0)    ' looping through subtrees
             ' With an empty SubKey no node is added for the subkey, so its values and subkeys are
@@ -522,7 +511,6 @@ Partial Public Class frmRegistry
             NewRegKey.Close()
             NewRegKey.Dispose()
         End If
-        oReg = Nothing
         tvwReg.BeginUpdate()
         PasteTree(mRegKey, CurrentTmpNode, mNode, RegFind.HKey, RegFind.SubKey)
         tvwReg.EndUpdate()
@@ -582,8 +570,6 @@ Partial Public Class frmRegistry
                         mRegKey.Close()
                         mRegKey.Dispose()
                         mRegKey = Nothing
-                        oReg = Nothing
-                        oReg = New OpenNETCF.Win32.Registry
                         Application.DoEvents()
                         ' Upper bound -1 means an empty array, so a key with neither subkeys nor
                         ' values is removed with DeleteSubKey.
@@ -601,8 +587,6 @@ Partial Public Class frmRegistry
                         mRegKey.Close()
                         mRegKey.Dispose()
                         mRegKey = Nothing
-                        oReg = Nothing
-                        oReg = New OpenNETCF.Win32.Registry
                         Application.DoEvents()
                         If (FoundTree.GetUpperBound(0) = -1 And FoundValue.GetUpperBound(0) = -1) Then
                             oReg.CurrentUser.DeleteSubKey(SubKeyX)
@@ -618,8 +602,6 @@ Partial Public Class frmRegistry
                         mRegKey.Close()
                         mRegKey.Dispose()
                         mRegKey = Nothing
-                        oReg = Nothing
-                        oReg = New OpenNETCF.Win32.Registry
                         Application.DoEvents()
                         If (FoundTree.GetUpperBound(0) = -1 And FoundValue.GetUpperBound(0) = -1) Then
                             oReg.LocalMachine.DeleteSubKey(SubKeyX)
@@ -634,7 +616,6 @@ Partial Public Class frmRegistry
                 mRegKey.Dispose()
                 mRegKey = Nothing
             End If
-            oReg = Nothing
         Catch ex As System.Exception
             ErrLog("DeletePreviousCopiedTree", ex.Message)
             MsgBox(ex.Message)

@@ -24,7 +24,6 @@ Partial Public Class frmRegistry
 
         Dim SubNode As TreeNode
         Dim counter As Integer
-        Dim r As New OpenNETCF.Win32.Registry
         Dim key As RegistryKey
         Dim subKeys() As String
         Dim hive As String
@@ -147,8 +146,6 @@ Partial Public Class frmRegistry
             key = Nothing
         End If
 
-        r = Nothing
-
     End Sub
     ''' <summary>
     ''' Writes each byte in decimal followed by a space, so {1, 255} gives "1 255 " with a trailing
@@ -204,7 +201,6 @@ Partial Public Class frmRegistry
         Dim index As Integer
         Dim item As ListViewItem
         Dim subindex As Integer
-        Dim r As Registry
         Dim HiveKey As String
         Dim Node As TreeNode
         Dim valueNames() As String
@@ -297,8 +293,6 @@ Partial Public Class frmRegistry
             key.Dispose()
             key = Nothing
         End If
-
-        r = Nothing
 
     End Sub
 
@@ -476,8 +470,6 @@ Partial Public Class frmRegistry
             Exit Sub
         End If
 
-        Dim r As New Registry
-
         ' Delete the selected key and all of its subkeys.
 
         node = tvwReg.SelectedNode
@@ -563,8 +555,6 @@ Partial Public Class frmRegistry
             hivekey = Nothing
         End If
 
-        r = Nothing
-
     End Sub
 
     ''' <summary>
@@ -592,8 +582,6 @@ Partial Public Class frmRegistry
 
         MyParentNode = tvwReg.SelectedNode
         keyname = RetrieveNewKeyName(1)
-
-        Dim r As New Registry
 
         ' On a hive node the subkey is the hive's marker, such as "\HKCU": open the hive itself.
         If StrComp(RegFind.HKey, Mid(RegFind.SubKey, 2), CompareMethod.Text) = 0 Then RegFind.SubKey = ""
@@ -626,8 +614,6 @@ Partial Public Class frmRegistry
             ' No key was created, so no node is added for it.
             Exit Sub
         End If
-
-        r = Nothing
 
         ' Add the new sub node
         MyNewNode = MyParentNode.Nodes.Add(keyname)

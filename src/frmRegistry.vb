@@ -532,8 +532,6 @@ Partial Public Class frmRegistry
     ''' </summary>
     Private Sub LoadAllRegistry()
         Dim Root As TreeNode
-        Dim KeyReg As OpenNETCF.Win32.Registry
-        KeyReg = New OpenNETCF.Win32.Registry
         tvwReg.Nodes.Clear()
 
         tvwReg.BeginUpdate()
@@ -566,7 +564,6 @@ Partial Public Class frmRegistry
         Root = tvwReg.Nodes(0)
         Root.Expand()
         tvwReg.EndUpdate()
-        KeyReg = Nothing
     End Sub
 
     Private Sub AddDummyNode(ByVal DummyNode As TreeNode)
@@ -585,8 +582,6 @@ Partial Public Class frmRegistry
     ''' indices.
     ''' </summary>
     Private Sub LoadImage()
-        Dim Res As MyResources
-        Res = New MyResources
         Dim icontroot As Icon
         Dim iconFolderOpen As Icon
         Dim iconFolderClose As Icon
@@ -662,10 +657,8 @@ Partial Public Class frmRegistry
     End Sub
 
     Private Sub SaveSettings()
-        Dim MyReg As OpenNETCF.Win32.Registry
         Dim RegKey As OpenNETCF.Win32.RegistryKey
         Try
-            MyReg = New OpenNETCF.Win32.Registry
             RegKey = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
             If RegKey Is Nothing Then
                 RegKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
@@ -679,15 +672,12 @@ Partial Public Class frmRegistry
             RegKey.Dispose()
             RegKey = Nothing
         End If
-        MyReg = Nothing
     End Sub
     ''' <summary>
     ''' Walks the tree from the root to the key named by RegFind.FoundTag, expanding each level so
     ''' placeholder nodes are replaced on the way.
     ''' </summary>
     Public Sub SelectFoundKey()
-        Dim MyReg As OpenNETCF.Win32.Registry
-        Dim RegKey As OpenNETCF.Win32.RegistryKey
         Try
             Dim Split() As String
             Dim iLoop As Integer
@@ -741,19 +731,11 @@ Partial Public Class frmRegistry
             End If
         Catch ex As Exception
         End Try
-        If Not RegKey Is Nothing Then
-            RegKey.Close()
-            RegKey.Dispose()
-            RegKey = Nothing
-        End If
-        MyReg = Nothing
 
     End Sub
     Private Sub LoadPrevSettings()
         Try
-            Dim MyReg As OpenNETCF.Win32.Registry
             Dim RegKey As OpenNETCF.Win32.RegistryKey
-            MyReg = New OpenNETCF.Win32.Registry
             RegKey = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
             If RegKey Is Nothing Then
                 RegKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
@@ -766,7 +748,6 @@ Partial Public Class frmRegistry
                 RegKey.Dispose()
                 RegKey = Nothing
             End If
-            MyReg = Nothing
             SelectFoundKey()
         Catch ex As Exception
             ErrLog("LoadPrevSettings", ex.Message)

@@ -249,10 +249,7 @@ Module modMain
     End Sub
 
     Public Sub SetFileAssociation()
-        Dim reg As Registry
         Dim key As RegistryKey
-
-        reg = New Registry
 
         key = Registry.ClassesRoot.CreateSubKey(".reg")
         key.SetValue("", "regfile")
@@ -277,7 +274,6 @@ Module modMain
             key.Dispose()
             key = Nothing
         End If
-        reg = Nothing
     End Sub
     Public Function SimpleStringToByteArray(ByVal s As String) As Byte()
         Dim Temp() As String = Split(s, " ", -1, CompareMethod.Binary)
@@ -396,10 +392,7 @@ Module modMain
     End Function
 
     Public Function GetSelectedFav(ByVal FavName As String) As String
-        Dim reg As Registry
         Dim key As RegistryKey
-
-        reg = New Registry
 
         key = Registry.LocalMachine.OpenSubKey("SOFTWARE\QuavoVex\RegistryEditor\Favourites", True)
 
@@ -419,7 +412,6 @@ Module modMain
             key = Nothing
         End If
 
-        reg = Nothing
     End Function
     Public Sub OpenKey(ByVal Tag As String)
         RegFind.FoundTag = Tag
