@@ -653,7 +653,7 @@ Partial Public Class frmRegistry
         LoadHeader()
         LoadImage()
         RefreshTree()
-        SipShowIM(0)
+        SipShowIM(SIPF_OFF)
     End Sub
 
     Private Sub SaveSettings()
@@ -688,14 +688,13 @@ Partial Public Class frmRegistry
             RegFind.SubKey = GetSubKey(RegFind.FoundTag)
             Split = Strings.Split(RegFind.SubKey, "\")
             ' An empty path opens only the device root.
-            If StrComp(RegFind.FoundTag, "", 1) = 0 Then
+            If StrComp(RegFind.FoundTag, "", CompareMethod.Text) = 0 Then
                 tvwReg.SelectedNode.Expand()
                 System.Windows.Forms.Application.DoEvents()
                 Exit Sub
             End If
             For iLoop = 0 To RootNode.Nodes.Count - 1
-                ' Compare mode 1 is text comparison, so hive tags match regardless of case.
-                If (StrComp(RootNode.Nodes(iLoop).Tag, "\" & RegFind.HKey, 1) = 0) Then
+                If (StrComp(RootNode.Nodes(iLoop).Tag, "\" & RegFind.HKey, CompareMethod.Text) = 0) Then
                     RootNode = RootNode.Nodes(iLoop)
                     RootNode.Expand()
                     ' DoEvents lets the expansion and its lazy load finish before the next level
@@ -768,9 +767,9 @@ Partial Public Class frmRegistry
         lvw.Columns.Clear()
         lvw.Items.Clear()
         ' Column widths total 210 pixels, which fits the 240-pixel list.
-        lvw.Columns.Add("Name", 80, 0)
-        lvw.Columns.Add("Value", 80, 0)
-        lvw.Columns.Add("Type", 50, 0)
+        lvw.Columns.Add("Name", 80, HorizontalAlignment.Left)
+        lvw.Columns.Add("Value", 80, HorizontalAlignment.Left)
+        lvw.Columns.Add("Type", 50, HorizontalAlignment.Left)
         lvw.FullRowSelect = True
         lvw.View = View.Details
 
