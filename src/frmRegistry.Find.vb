@@ -2,9 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports System
-Imports System.Data
 Imports OpenNETCF.Win32
-Imports System.Collections.BitArray
 Imports System.Windows.Forms
 Imports System.Runtime.InteropServices
 

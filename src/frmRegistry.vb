@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports System.io
-Imports system.Xml
 Imports OpenNETCF.Win32
 Partial Public Class frmRegistry
 	Inherits System.Windows.Forms.Form

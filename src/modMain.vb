@@ -2,7 +2,6 @@ Option Compare Text
 Option Explicit On
 Imports System.Runtime.InteropServices
 Imports OpenNETCF.Win32
-Imports System.Drawing.Color
 Imports System.Text
 
 Module modMain
