@@ -244,8 +244,8 @@ Partial Public Class frmRegistry
                         sw.WriteLine("""" & RegArray(i) & """=hex(2):" & StrValue)
 
                     Case RegistryValueKind.None
-                        HexData = Convert.ToString(oRegKey.GetValue(RegArray(i)))
-                        b = StringToByteArray(HexData)
+                        StrValue = Convert.ToString(oRegKey.GetValue(RegArray(i)))
+                        b = StringToByteArray(StrValue)
                         HexData = ByteArrayToString(b)
                         sw.WriteLine("""" & RegArray(i) & """=U:""" & HexData & """")
                 End Select

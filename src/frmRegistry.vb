@@ -738,7 +738,8 @@ Partial Public Class frmRegistry
             If RegKey Is Nothing Then
                 RegKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\QuavoVex\RegistryEditor", True)
             End If
-            ' The saved path becomes the search target, so SelectFoundKey reopens the last visited key.
+            ' The saved path becomes the search target, so SelectFoundKey reopens the last visited
+            ' key.
             RegFind.LastPath = RegKey.GetValue("LastPath")
             RegFind.FoundTag = RegFind.LastPath
             If Not RegKey Is Nothing Then
